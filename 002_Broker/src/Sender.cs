@@ -23,7 +23,7 @@ namespace Broker
         public static readonly string Login = "Authenticate";
 
         private readonly HttpClient httpClient;
-        private readonly HttpRequestExtensions.TimeoutHandler timeoutHandler;
+        private readonly IOTDevice.TimeoutHandler timeoutHandler;
         private readonly X509Certificate2 Cert;
         private readonly int Port;
 
@@ -54,7 +54,7 @@ namespace Broker
                     return valid;
                 };
             }
-            timeoutHandler = new HttpRequestExtensions.TimeoutHandler();
+            timeoutHandler = new IOTDevice.TimeoutHandler();
             // create the client with custom finger print support
             timeoutHandler.DefaultTimeout = TimeSpan.FromSeconds(10);
             timeoutHandler.InnerHandler = handler;

@@ -1,0 +1,127 @@
+using System;
+using System.Linq;
+using System.Net.Http;
+using System.Threading;
+using System.Threading.Tasks;
+using Newtonsoft.Json.Linq;
+using Xunit;
+
+namespace Broker.Tests
+{
+    /// <summary>The broker's jobs, through its RPC interface as a desktop client uses it.</summary>
+    [Collection("services")]
+    public class ProgramTests
+    {
+        private const string FireDrill = "6a4f3c1e-2b5d-4e8f-9a10-1c2d3e4f5a60", Lockdown = "9b8c7d6e-5f4a-4b3c-8d2e-1f0a9b8c7d60";
+        private readonly Services services;
+
+        public ProgramTests(Services services) { this.services = services; }
+
+        private string Token() => services.Call<LoginRequest, LoginReply>("Login", new LoginRequest { User = "desk", Username = "alice", Password = "alice-pass" }).Token;
+
+        private static string Notification(Guid instance, int priority = 5) =>
+            $@"{{""Instance"":""{instance}"",""Priority"":{priority},""Commands"":[{{""CommandType"":""Text"",""Title"":""Drill"",""Body"":""Leave now"",""Prompt"":""OK?"",""Color"":""red""}}],""Inputs"":[{{""Id"":1,""Action"":""Ack"",""Description"":""Seen""}}]}}";
+
+        [Fact]
+        public void RegisterAndHeartbeatReturnTheRegisteredServerAndCloudState()
+        {
+            var reply = services.Call<RegisterRequest, RegisterReply>("Register", new RegisterRequest { Username = "carol", Version = "2.0" });
+            var server = Assert.Single(reply.RegisteredServers);
+            Assert.Equal("127.0.0.1", server.Ip);
+            Assert.Equal("0b7e1c52-3a44-4f0e-8a8e-6a1d2f9c4b10", server.Id);
+            Assert.True(reply.ConnectedToCloud);
+            Assert.NotNull(services.Call<HeartbeatRequest, HeartbeatReply>("Heartbeat", new HeartbeatRequest { Username = "carol", Version = "2.0" }));
+            Assert.NotNull(services.Call<EmptyRequest, EmptyReply>("Clear", new EmptyRequest()));
+        }
+
+        [Fact]
+        public void LoginReturnsTheServersTokenAndFailsOnAWrongPassword()
+        {
+            Assert.Equal(32, Token().Length);
+            var wrong = services.Call<LoginRequest, LoginReply>("Login", new LoginRequest { User = "desk", Username = "alice", Password = "nope" });
+            Assert.False(wrong.Success);
+        }
+
+        [Fact]
+        public void GetTriggersListsTheServersTriggersOnlyForAValidToken()
+        {
+            var triggers = services.Call<TriggerRequest, TriggerReply>("GetTriggers", new TriggerRequest { Username = "alice", Full = true, Token = Token() }).Triggers;
+            Assert.Equal(new[] { "Fire drill", "Lockdown" }, triggers.Select(t => t.Name).OrderBy(n => n));
+            Assert.True(triggers.Single(t => t.ID == Lockdown).RequiresSecurityCode);
+            Assert.Empty(services.Call<TriggerRequest, TriggerReply>("GetTriggers", new TriggerRequest { Username = "alice", Full = true, Token = "forged" }).Triggers);
+        }
+
+        [Fact]
+        public void ActivateChecksTheSecurityCodeAndUnknownTriggers()
+        {
+            var token = Token();
+            ActivationResult Activate(string trigger, string code) =>
+                services.Call<ActivateRequest, ActivationResult>("Activate", new ActivateRequest { TriggerID = trigger, Title = "", Body = "test", SecurityCode = code, Token = token });
+            Assert.Equal("Success", Activate(FireDrill, "").StatusType);
+            var refused = Activate(Lockdown, "0000");
+            Assert.Equal(("Error", "Wrong security code"), (refused.StatusType, refused.Status));
+            Assert.Equal("Success", Activate(Lockdown, "4711").StatusType);
+            Assert.Equal("Error", Activate(Guid.NewGuid().ToString(), "").StatusType);
+        }
+
+        [Fact]
+        public async Task PostedNotificationReachesConnectedUsersOnlyAndRespondGoesBackToItsServer()
+        {
+            using var dave = new CancellationTokenSource();
+            using var daveStream = services.Stream<NotificationRequest, Notification>("GetNotification", new NotificationRequest { Username = "dave" }, dave.Token);
+            using var erin = new CancellationTokenSource();
+            var erinStream = services.Stream<NotificationRequest, Notification>("GetNotification", new NotificationRequest { Username = "erin" }, erin.Token);
+            Thread.Sleep(1000);
+            erin.Cancel();
+            erinStream.Dispose();
+            Thread.Sleep(1500);
+
+            var instance = Guid.NewGuid();
+            var answers = JObject.Parse(await (await services.Notifier.PostAsync("/admin/notify", Services.Json(Notification(instance)))).Content.ReadAsStringAsync());
+            var sentTo = JObject.Parse((string)answers[Services.URN])["SentToUsers"].Values<string>().ToList();
+            Assert.Contains("dave", sentTo);
+            Assert.DoesNotContain("erin", sentTo);
+
+            Notification received;
+            do { received = await Services.Next(daveStream.ResponseStream); } while (received.Instance != instance.ToString());
+            Assert.Equal(("127.0.0.1", false, "Drill"), (received.ServerIp, received.IsRemote, received.Commands[0].TextCommand.Title));
+            Assert.Equal("Ack", received.Inputs[0].Action);
+
+            var reply = services.Call<RespondRequest, RespondResult>("Respond", new RespondRequest { InstanceId = received.Instance, Id = 1 });
+            Assert.Equal(("Response recorded", $"Ack from {Services.URN}"), (reply.Title, reply.Body));
+            dave.Cancel();
+        }
+
+        [Fact]
+        public async Task BadNotificationBodyIsAnsweredWithAnError()
+        {
+            var broker = new HttpClient(new HttpClientHandler { ServerCertificateCustomValidationCallback = (_, _, _, _) => true });
+            var reply = await broker.PostAsync($"https://127.0.0.1:{Services.ListenPort}/Notification/127.0.0.1", Services.Json("{not json"));
+            Assert.Equal(400, (int)reply.StatusCode);
+            Assert.Contains("Message", await reply.Content.ReadAsStringAsync());
+        }
+
+        [Fact]
+        public async Task ChangedHeartbeatSettingsArriveOnGetSettings()
+        {
+            using var cancel = new CancellationTokenSource();
+            using var stream = services.Stream<SettingsRequest, Server>("GetSettings", new SettingsRequest { Username = "frank" }, cancel.Token);
+            Thread.Sleep(1000);
+            var data = JObject.Parse(System.IO.File.ReadAllText(System.IO.Path.Combine(Services.Root, "stubs/NotificationServer/data.json")))["Settings"];
+            data["PriorityThreshold"] = 3;
+            try
+            {
+                Assert.True((await services.Notifier.PutAsync("/admin/settings", Services.Json(data.ToString()))).IsSuccessStatusCode);
+                Server settings;
+                do { settings = await Services.Next(stream.ResponseStream); } while (settings.PriorityThreshold != 3);
+                Assert.Equal("127.0.0.1", settings.Ip);
+            }
+            finally
+            {
+                data["PriorityThreshold"] = 8;
+                await services.Notifier.PutAsync("/admin/settings", Services.Json(data.ToString()));
+                cancel.Cancel();
+            }
+        }
+    }
+}
