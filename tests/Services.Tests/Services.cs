@@ -59,7 +59,8 @@ namespace Broker.Tests
         {
             var info = new ProcessStartInfo("dotnet", $"{Path.Combine(Root, dll)} {arguments}") { WorkingDirectory = Root, RedirectStandardOutput = true };
             var process = Process.Start(info);
-            process.OutputDataReceived += (_, _) => { };
+            var log = new StreamWriter(Path.Combine(Path.GetTempPath(), Path.GetFileNameWithoutExtension(dll) + ".log")) { AutoFlush = true };
+            process.OutputDataReceived += (_, e) => { lock (log) log.WriteLine(e.Data); };
             process.BeginOutputReadLine();
             return process;
         }
