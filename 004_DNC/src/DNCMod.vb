@@ -92,7 +92,7 @@ Module DNCMod
     '------------------------------------------------------------------------------------------------------------------------
     'Declares for external DLLs
     '------------------------------------------------------------------------------------------------------------------------
-    Public Declare Function GMW_LoadBDE Lib "gm6s32.dll" (ByRef strSysDir As String, ByRef strGoldDir As String, ByRef strCommonDir As String, ByRef strUser As String, ByRef strPassword As String) As Integer
+    Public Declare Function GMW_LoadBDE Lib "gm6s32.dll" (ByVal strSysDir As String, ByVal strGoldDir As String, ByVal strCommonDir As String, ByVal strUser As String, ByVal strPassword As String) As Integer
     Public Declare Function GMW_UnloadBDE Lib "gm6s32.dll" () As Long
     Public Declare Function GMW_Login Lib "gm6s32.dll" (ByRef strUser As String, ByRef strPassword As String, ByRef strSQLUser As String, ByRef strSQLPassword As String) As Integer
     Public Declare Function GMW_Logout Lib "gm6s32.dll" () As Long
@@ -110,7 +110,7 @@ Module DNCMod
     Public Declare Function GMW_MULogin Lib "gm6s32.dll" (ByRef strUser As String, ByRef strPassword As String, ByRef strSQLUser As String, ByRef strSQLPassword As String, ByRef strCommonDir As String) As Integer
     Public Declare Function GMW_MULogout Lib "gm6s32.dll" (ByVal nSessionID As Long) As Integer
     Public Declare Function GMW_MUBeginSession Lib "gm6s32.dll" (ByVal nSessionID As Long) As Integer
-    Public Declare Function GMW_SetSQLUserPass Lib "gm6s32.dll" (ByRef strUserName As String, ByRef strPassword As String) As Integer
+    Public Declare Function GMW_SetSQLUserPass Lib "gm6s32.dll" (ByVal strUserName As String, ByVal strPassword As String) As Integer
     Public Declare Function GMW_GetLicenseInfo Lib "gm6s32.dll" (ByRef LicInfo As GMLicInfo) As Integer
     '
     Public Declare Function GMW_DS_Query Lib "gm6s32.dll" (ByRef strSQL As String, ByRef strFilter As String, ByRef strFDlm As String, ByRef strRDlm As String) As Integer
@@ -118,10 +118,10 @@ Module DNCMod
     Public Declare Function GMW_DS_Fetch Lib "gm6s32.dll" (ByVal iHandle As Long, ByRef strbuf As String, ByVal iBufSize As Long, ByVal nGetRecs As Long) As Integer
     Public Declare Function GMW_DS_Close Lib "gm6s32.dll" (ByVal iHandle As Long) As Integer
     Public Declare Function GMW_SQLStream Lib "gm6s32.dll" (ByRef szSQL As String, ByRef szFilter As String, ByVal nStartRec As Long, ByVal nGetRecs As Long, ByRef szBuf As String, ByVal iBufSize As Long, ByRef szFDlm As String, ByRef szRDlm As String) As Integer
-    Public Declare Function GMW_DB_Open Lib "gm6s32.dll" (ByRef strTableName As String) As Integer
+    Public Declare Function GMW_DB_Open Lib "gm6s32.dll" (ByVal strTableName As String) As Integer
     Public Declare Function GMW_DB_Close Lib "gm6s32.dll" (ByVal lArea As Long) As Integer
-    Public Declare Function GMW_DB_Append Lib "gm6s32.dll" (ByVal lArea As Long, ByRef strRecID As String) As Integer
-    Public Declare Function GMW_DB_Replace Lib "gm6s32.dll" (ByVal lArea As Long, ByRef strField As String, ByRef strData As String, ByVal iAddTo As Long) As Integer
+    Public Declare Function GMW_DB_Append Lib "gm6s32.dll" (ByVal lArea As Long, ByVal strRecID As String) As Integer
+    Public Declare Function GMW_DB_Replace Lib "gm6s32.dll" (ByVal lArea As Long, ByVal strField As String, ByVal strData As String, ByVal iAddTo As Long) As Integer
     Public Declare Function GMW_DB_Delete Lib "gm6s32.dll" (ByVal lArea As Long) As Integer
     Public Declare Function GMW_DB_Unlock Lib "gm6s32.dll" (ByVal lArea As Long) As Integer
     Public Declare Function GMW_DB_Read Lib "gm6s32.dll" (ByVal lArea As Long, ByRef strField As String, ByRef strbuf As String, ByVal lBufSize As Long) As Integer
@@ -130,7 +130,7 @@ Module DNCMod
     Public Declare Function GMW_DB_SetOrder Lib "gm6s32.dll" (ByVal lArea As Long, ByRef strTag As String) As Integer
     Public Declare Function GMW_DB_Seek Lib "gm6s32.dll" (ByVal lArea As Long, ByRef strParam As String) As Integer
     Public Declare Function GMW_DB_Skip Lib "gm6s32.dll" (ByVal lArea As Long, ByVal lSkip As Long) As Integer
-    Public Declare Function GMW_DB_Goto Lib "gm6s32.dll" (ByVal lArea As Long, ByRef strRecNo As String) As Integer
+    Public Declare Function GMW_DB_Goto Lib "gm6s32.dll" (ByVal lArea As Long, ByVal strRecNo As String) As Integer
     Public Declare Function GMW_DB_Move Lib "gm6s32.dll" (ByVal lArea As Long, ByRef strCommand As String, ByRef strParam As String) As Integer
     Public Declare Function GMW_DB_Search Lib "gm6s32.dll" (ByVal lArea As Long, ByRef strExpr As String, ByRef strRecID As String) As Integer
     Public Declare Function GMW_DB_Filter Lib "gm6s32.dll" (ByVal lArea As Long, ByRef strFilterExpr As String) As Integer
@@ -345,7 +345,7 @@ fphfErr:
             iFactor = Asc(Mid$(sLicNo, i, 1))
             'mirror every letter
             iFactor = 187 - iFactor
-            sKey = Chr$(iFactor)
+            sKey = Chr(iFactor)
             sInputLic = sInputLic & sKey        'Same variable to hold new data.
         Next i
         iSubLen = Len(RTrim$(sInputLic))
