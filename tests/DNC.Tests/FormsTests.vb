@@ -50,7 +50,7 @@ Public Class FormsTests
         Loop
         Dim sLog As String = IO.Path.GetTempFileName()
         Environment.SetEnvironmentVariable("IEXPLORE_LOG", sLog)
-        Environment.SetEnvironmentVariable("PATH", IO.Path.Combine(sRoot, "stubs", "bin") & ":" & Environment.GetEnvironmentVariable("PATH"))
+        Environment.SetEnvironmentVariable("PATH", IO.Path.Combine(sRoot, "stubs", "browser") & ":" & Environment.GetEnvironmentVariable("PATH"))
         sClipLic = "CRM stand-in - 5"
         Ui.Messages.Clear()
         Ui.Run(Sub()
