@@ -16,6 +16,7 @@ if [ ! -f certs/server.pfx ]; then
   openssl pkcs12 -export -inkey certs/server.key -in certs/server.crt -certfile certs/ca.crt \
     -passout pass:dnc-test -out certs/server.pfx
 fi
-cp certs/ca.crt /usr/local/share/ca-certificates/dnc-test-ca.crt
+# One trusted CA per checkout, so two checkouts on one machine do not replace each other's.
+cp certs/ca.crt "/usr/local/share/ca-certificates/dnc-test-ca-$(pwd | md5sum | cut -c1-8).crt"
 update-ca-certificates >/dev/null 2>&1
 grep -q "iot-hub.example" /etc/hosts || echo "127.0.0.1 iot-hub.example remote-api.example" >> /etc/hosts

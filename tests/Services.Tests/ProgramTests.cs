@@ -93,6 +93,36 @@ namespace Broker.Tests
         }
 
         [Fact]
+        public async Task StartAudioForwardsTheSourceToEachClientsPortUntilStopped()
+        {
+            using var cancel = new CancellationTokenSource();
+            using var stream = services.Stream<NotificationRequest, Notification>("GetNotification", new NotificationRequest { Username = "jill" }, cancel.Token);
+            Thread.Sleep(1000);
+            var source = new System.Net.Sockets.UdpClient(0);
+            var port = ((System.Net.IPEndPoint)source.Client.LocalEndPoint).Port;
+            source.Dispose();
+            string Audio(string type) => $@"{{""Instance"":""{Guid.NewGuid()}"",""Priority"":1,""Commands"":[{{""CommandType"":""{type}"",""Address"":""127.0.0.1"",""Port"":{port},""IsMulticast"":false}}],""Inputs"":[]}}";
+
+            await services.Notifier.PostAsync("/admin/notify", Services.Json(Audio("Start_Rx_Audio")));
+            Notification received;
+            do { received = await Services.Next(stream.ResponseStream); } while (received.Commands.Count == 0 || received.Commands[0].StartAudioCommand == null);
+            using var client = new System.Net.Sockets.UdpClient(new System.Net.IPEndPoint(System.Net.IPAddress.Loopback, received.Commands[0].StartAudioCommand.ClientPort));
+            using var sender = new System.Net.Sockets.UdpClient();
+            var heard = client.ReceiveAsync();
+            for (int i = 0; i < 40 && !heard.IsCompleted; i++)
+            {
+                sender.Send(new byte[] { 1, 2, 3 }, 3, "127.0.0.1", port);
+                await Task.WhenAny(heard, Task.Delay(250));
+            }
+            Assert.True(heard.IsCompleted, "no audio reached the client's port");
+            Assert.Equal(new byte[] { 1, 2, 3 }, heard.Result.Buffer);
+
+            await services.Notifier.PostAsync("/admin/notify", Services.Json(Audio("Stop_Rx_Audio")));
+            Services.Until(() => { new System.Net.Sockets.UdpClient(port).Dispose(); return true; }, 10);
+            cancel.Cancel();
+        }
+
+        [Fact]
         public async Task BadNotificationBodyIsAnsweredWithAnError()
         {
             var broker = new HttpClient(new HttpClientHandler { ServerCertificateCustomValidationCallback = (_, _, _, _) => true });

@@ -44,8 +44,16 @@ namespace Broker.Tests
                 Start("002_Broker/bin/Debug/net10.0/Broker.dll", settings),
             };
             // Ready once the broker has registered with the server and connected to the cloud.
-            Until(() => Call<RegisterRequest, RegisterReply>("Register", new RegisterRequest { Username = "probe", Version = "1" }) is { ConnectedToCloud: true, RegisteredServers.Count: > 0 } reply
-                && reply.RegisteredServers[0].LastRegistration != DateTime.MinValue.ToString(), 60);
+            try
+            {
+                Until(() => Call<RegisterRequest, RegisterReply>("Register", new RegisterRequest { Username = "probe", Version = "1" }) is { ConnectedToCloud: true, RegisteredServers.Count: > 0 } reply
+                    && reply.RegisteredServers[0].LastRegistration != DateTime.MinValue.ToString(), 60);
+            }
+            catch
+            {
+                Dispose();
+                throw;
+            }
         }
 
         private static string FindRoot()
