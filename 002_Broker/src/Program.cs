@@ -142,9 +142,16 @@ namespace Broker
                             Rpc.QueueSettings(client, server);
                         }
                     }
-                    if (UseCloud && !IsConnectedToCloud() && server.AccountId != 0 && Guid.TryParse(server.RemoteKey, out var remoteKey))
+                    if (UseCloud && (Cloud == null || !Cloud.Running) && server.AccountId != 0 && Guid.TryParse(server.RemoteKey, out var remoteKey))
                     {
-                        await ConnectCloud(server.AccountId, remoteKey);
+                        try
+                        {
+                            await ConnectCloud(server.AccountId, remoteKey);
+                        }
+                        catch (Exception e)
+                        {
+                            Logger.Log.Error("Cloud connection failed", e);
+                        }
                     }
                 }
                 try { await Task.Delay(1000, stop); } catch (TaskCanceledException) { }
@@ -353,7 +360,7 @@ namespace Broker
             {
                 return;
             }
-            Cloud?.Dispose();
+            // A client that once connected keeps retrying by itself; only a failed one is replaced.
             Cloud = new IOTClient(Logger.Log);
             if (!await Cloud.Connect(URN, key))
             {
