@@ -16,11 +16,11 @@ using Newtonsoft.Json.Linq;
 
 namespace Microsoft.Azure.Devices.Client
 {
-    public enum TransportType { Amqp, Http1, Amqp_WebSocket_Only, Amqp_Tcp_Only, Mqtt, Mqtt_WebSocket_Only, Mqtt_Tcp_Only }
+    public enum TransportType { Mqtt }
 
     public enum ConnectionStatus { Disconnected, Connected, Disconnected_Retrying, Disabled }
 
-    public enum ConnectionStatusChangeReason { Connection_Ok, Expired_SAS_Token, Device_Disabled, Bad_Credential, Retry_Expired, No_Network, Communication_Error, Client_Close }
+    public enum ConnectionStatusChangeReason { Connection_Ok, Communication_Error, Client_Close }
 
     public delegate void ConnectionStatusChangesHandler(ConnectionStatus status, ConnectionStatusChangeReason reason);
 
@@ -44,7 +44,7 @@ namespace Microsoft.Azure.Devices.Client
         public int Status { get; }
     }
 
-    public class Message : IDisposable
+    public class Message
     {
         private readonly byte[] body;
         public Message(byte[] byteArray) { body = byteArray; }
@@ -53,7 +53,6 @@ namespace Microsoft.Azure.Devices.Client
         public IDictionary<string, string> Properties { get; } = new Dictionary<string, string>();
         public string LockToken { get; internal set; }
         public byte[] GetBytes() { return body; }
-        public void Dispose() { }
     }
 
     public class DeviceClient : IDisposable

@@ -95,7 +95,7 @@ app.MapPost("/DesktopNotifier/Authenticate", async (HttpRequest r) =>
     tokens[token] = login.Username;
     return Json(new AuthenticationReply(token));
 });
-app.MapGet("/DesktopNotifier/Triggers", (string token, bool full) =>
+app.MapGet("/DesktopNotifier/Triggers", (string token) =>
 {
     if (token == null || !tokens.ContainsKey(token)) return Results.Unauthorized();
     return Json(triggers.Values.Select(t => t.trigger));
