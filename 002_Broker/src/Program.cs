@@ -186,7 +186,7 @@ namespace Broker
         public static List<Settings> ClientRegistered(global::DNC.ClientRegistration client)
         {
             Clients.AddOrUpdate(client.Username, client, (_, known) => { known.Set(client); return known; });
-            return Servers.Values.ToList();
+            return Registered.ToList();
         }
 
         public static bool IsConnectedToCloud()
@@ -428,7 +428,8 @@ namespace Broker
             Sender?.Dispose();
             if (RpcServer != null)
             {
-                await RpcServer.ShutdownAsync();
+                // Desktop clients keep their streams open: end those calls rather than wait for them.
+                await RpcServer.KillAsync();
             }
         }
     }

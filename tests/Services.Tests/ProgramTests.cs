@@ -1,4 +1,5 @@
 using System;
+using System.Diagnostics;
 using System.Linq;
 using System.Net.Http;
 using System.Threading;
@@ -32,6 +33,30 @@ namespace Broker.Tests
             Assert.True(reply.ConnectedToCloud);
             Assert.NotNull(services.Call<HeartbeatRequest, HeartbeatReply>("Heartbeat", new HeartbeatRequest { Username = "carol", Version = "2.0" }));
             Assert.NotNull(services.Call<EmptyRequest, EmptyReply>("Clear", new EmptyRequest()));
+        }
+
+        [Fact]
+        public async Task StopEndsOpenNotificationStreamsAndTheServiceWithinSeconds()
+        {
+            var broker = Services.Start("002_Broker/bin/Debug/net10.0/Broker.dll", Services.Settings("broker-stop", Services.ListenPort + 1, Services.RpcPort + 1, "", cloud: false), "broker-stop");
+            using var desktop = new Services(Services.RpcPort + 1);
+            try
+            {
+                Services.Until(() => desktop.Call<RegisterRequest, RegisterReply>("Register", new RegisterRequest { Username = "kim", Version = "1" }) != null, 60);
+                using var stream = desktop.Stream<NotificationRequest, Notification>("GetNotification", new NotificationRequest { Username = "kim" });
+                var next = stream.ResponseStream.MoveNext(CancellationToken.None);
+                Thread.Sleep(1000);
+                Process.Start("kill", $"-TERM {broker.Id}").WaitForExit();
+                Assert.True(broker.WaitForExit(5000), "the broker did not stop");
+                broker.WaitForExit();
+                Assert.True(await Task.WhenAny(next, Task.Delay(5000)) == next, "the stream stayed open");
+                Assert.True(next.IsFaulted || !next.Result);
+                Assert.Contains("Service shut down", System.IO.File.ReadAllText(System.IO.Path.Combine(System.IO.Path.GetTempPath(), "broker-stop.log")));
+            }
+            finally
+            {
+                if (!broker.HasExited) broker.Kill(true);
+            }
         }
 
         [Fact]

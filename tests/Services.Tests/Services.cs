@@ -25,18 +25,17 @@ namespace Broker.Tests
         public readonly HttpClient Notifier;
         public readonly HttpClient Cloud = new HttpClient { BaseAddress = new Uri("https://iot-hub.example") };
         private readonly Process[] processes;
-        private readonly Channel channel = new Channel($"127.0.0.1:{RpcPort}", ChannelCredentials.Insecure);
+        private readonly Channel channel;
 
-        public Services()
+        public Services() : this(RpcPort)
         {
             var certificate = X509CertificateLoader.LoadPkcs12FromFile(Pfx, "dnc-test");
             Notifier = new HttpClient(new HttpClientHandler { ServerCertificateCustomValidationCallback = (_, c, _, _) => c.GetCertHashString() == certificate.GetCertHashString() })
             {
                 BaseAddress = new Uri($"https://127.0.0.1:{NotifierPort}")
             };
-            var settings = Path.Combine(Path.GetTempPath(), "broker-test.json");
-            File.WriteAllText(settings, $@"{{ ""NotifierPort"": {NotifierPort}, ""ListenPort"": {ListenPort}, ""Certificate"": ""{Pfx}"", ""CertificatePassword"": ""dnc-test"",
-                ""RpcPort"": {RpcPort}, ""ManualServers"": [""127.0.0.1""], ""UseDhcp"": false, ""UseCloud"": true, ""URN"": ""{URN}"" }}");
+            // Nothing listens on 127.0.0.9: a manual server the broker cannot register with.
+            var settings = Settings("broker-test", ListenPort, RpcPort, @"""127.0.0.1"", ""127.0.0.9""", cloud: true);
             processes = new[]
             {
                 Start("stubs/NotificationServer/bin/Debug/net10.0/NotificationServer.dll", $"--data stubs/NotificationServer/data.json --cert {Pfx} --password dnc-test --port {NotifierPort}"),
@@ -56,6 +55,22 @@ namespace Broker.Tests
             }
         }
 
+        /// <summary>A desktop client of the broker whose RPC interface is on that port (xunit wants one public constructor).</summary>
+        internal Services(int rpcPort)
+        {
+            channel = new Channel($"127.0.0.1:{rpcPort}", ChannelCredentials.Insecure);
+            processes = Array.Empty<Process>();
+        }
+
+        /// <summary>Writes a broker settings file with these ports and manual servers; returns its path.</summary>
+        public static string Settings(string name, int listenPort, int rpcPort, string manualServers, bool cloud)
+        {
+            var settings = Path.Combine(Path.GetTempPath(), name + ".json");
+            File.WriteAllText(settings, $@"{{ ""NotifierPort"": {NotifierPort}, ""ListenPort"": {listenPort}, ""Certificate"": ""{Pfx}"", ""CertificatePassword"": ""dnc-test"",
+                ""RpcPort"": {rpcPort}, ""ManualServers"": [{manualServers}], ""UseDhcp"": false, ""UseCloud"": {(cloud ? "true" : "false")}, ""URN"": ""{URN}"" }}");
+            return settings;
+        }
+
         private static string FindRoot()
         {
             var dir = AppContext.BaseDirectory;
@@ -63,11 +78,12 @@ namespace Broker.Tests
             return dir;
         }
 
-        private static Process Start(string dll, string arguments)
+        /// <summary>Starts a program of the build; its output goes to a log named after it, or after <paramref name="logName"/>.</summary>
+        public static Process Start(string dll, string arguments, string logName = null)
         {
             var info = new ProcessStartInfo("dotnet", $"{Path.Combine(Root, dll)} {arguments}") { WorkingDirectory = Root, RedirectStandardOutput = true };
             var process = Process.Start(info);
-            var log = new StreamWriter(Path.Combine(Path.GetTempPath(), Path.GetFileNameWithoutExtension(dll) + ".log")) { AutoFlush = true };
+            var log = new StreamWriter(Path.Combine(Path.GetTempPath(), (logName ?? Path.GetFileNameWithoutExtension(dll)) + ".log")) { AutoFlush = true };
             process.OutputDataReceived += (_, e) => { lock (log) log.WriteLine(e.Data); };
             process.BeginOutputReadLine();
             return process;
