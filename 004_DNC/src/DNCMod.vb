@@ -202,7 +202,7 @@ Module DNCMod
     '(VB) in DNCNVGlb.tlb that define these functions declared exactly the same as in
     'gm6s32.pas.
     '
-    Public Declare Function GetWindowsDirectory Lib "kernel32" Alias "GetWindowsDirectoryA" (ByRef lpBuffer As String, ByVal nSize As Long) As Long
+    Public Declare Function GetWindowsDirectory Lib "kernel32" Alias "GetWindowsDirectoryA" (ByVal lpBuffer As String, ByVal nSize As Long) As Long
 
     '-----------------------------------------------------------------------------------------------------------------------
     'END Declares for external DLLs
@@ -413,7 +413,7 @@ fphfErr:
         Dim hGoldMineDDE As Integer
         Dim msg As String
         Dim Retry As Integer
-        Dim sReplyMsg As String
+        Dim sReplyMsg As String = VB.Space(255)
         Dim sTableName As String
         Dim sValue As String
         '

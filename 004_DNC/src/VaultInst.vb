@@ -12,7 +12,7 @@ Public Class VaultInst
         Dim Out(1) As String
         bFound = False
 
-        Dim Path As String = Mid$(Application.ExecutablePath, 1, Len(Application.ExecutablePath) - 17)
+        Dim Path As String = Mid$(Application.ExecutablePath, 1, Len(Application.ExecutablePath) - 7)
 
         Dim sLicenseFile = Path + "license.dat"
 
