@@ -2,7 +2,7 @@ Imports Xunit
 
 Namespace DNC.Tests
 
-''' <summary>The screens behind the licence check, opened directly: SQL login, key code, registration, checking, About, CRM version.</summary>
+''' <summary>The trial start, and the screens behind the licence check opened directly: SQL login, key code, registration, checking, About, CRM version.</summary>
 Public Class FormsTests
 
     Private ReadOnly sLicense As String = Mid(Application.ExecutablePath, 1, Len(Application.ExecutablePath) - 7) & "license.dat"
@@ -21,14 +21,21 @@ Public Class FormsTests
                    f.txtSQLPass.Text = "secret"
                    Ui.Click(f.btnTest)
                    Ui.Click(f.btnAccept)
+                   ' A CRM whose folders cannot be loaded: the login fails and the form stays open.
+                   Crm("A1", "", "missing")
+                   Ui.Click(f.btnTest)
+                   Assert.True(f.Visible)
                    f.Close()
                End Sub)
-        Assert.Equal({"Remember to 'Accept' changes: Login Succeeded!", "You can close the form now!: Saved successfully!"}, Ui.Messages)
+        Assert.Equal({"Remember to 'Accept' changes: Login Succeeded!", "You can close the form now!: Saved successfully!",
+                      "Cannot log into GoldMine: Manually create a user in GoldMine called 'ELVANO' in GoldMine with no password.",
+                      "Check your GoldMine settings: Login failed!"}, Ui.Messages)
         Assert.Equal({"Registered User", "KEYC", "sa", "secret"}, IO.File.ReadAllLines(sLicense))
     End Sub
 
     <Fact>
-    Public Sub KeyCodeOfAnotherProductIsRefused()
+    Public Sub KeyCodeOfThisProductIsWrittenBesideTheProgramAndAnotherProductsIsRefused()
+        IO.File.WriteAllLines(sLicense, New String() {"Demo", "", "sa", "pw"})
         Ui.Messages.Clear()
         bLogged = False
         Ui.Run(Sub()
@@ -40,17 +47,50 @@ Public Class FormsTests
                End Sub)
         Assert.Equal({"User Error!: This is not a DNC Alert license!"}, Ui.Messages)
         Assert.False(bLogged)
+
+        Ui.Run(Sub()
+                   Dim f As New DNC.VaultInst()
+                   f.Show()
+                   f.txtKeyCode.Text = "0LggQRSTUA"
+                   Ui.Click(f.cmdInst)
+               End Sub)
+        Assert.True(bLogged)
+        Assert.Equal({"Registered User", "QRSTUA", "sa", "pw"}, IO.File.ReadAllLines(sLicense))
+    End Sub
+
+    <Fact>
+    Public Sub TrialStartShowsSetUpOnItsFirstDayAndIsRefusedAfterFourteenDays()
+        ' The kernel32 stand-in's folder, joined to the file name as the program joins it.
+        Dim sTrialFile As String = "/var/tmp" & "\IWDNCdemo.dat"
+        Crm("A1", "")
+        IO.File.WriteAllLines(sLicense, New String() {"Demo", "", "sa", "pw"})
+        IO.File.Delete(sTrialFile)
+        Dim sLog As String = Browser()
+        Ui.Messages.Clear()
+        Try
+            Ui.Run(Sub()
+                       Dim f As New DNC.SetUp()
+                       f.Show()
+                       Assert.True(f.Visible)
+                       f.notifyicon.Visible = False
+                       f.Close()
+                   End Sub)
+            Assert.Empty(Ui.Messages)
+            Assert.Equal("CRM stand-in - 1", sClipLic)
+            Assert.Equal({DateString}, IO.File.ReadAllLines(sTrialFile))
+
+            IO.File.WriteAllLines(sTrialFile, {Today.AddDays(-15).ToString("MM-dd-yyyy")})
+            Ui.Run(Sub() Assert.False(GetLicense("Demo", "")))
+            Assert.Contains("You have exceeded your trial period", Assert.Single(Ui.Messages))
+            Assert.Equal("http://www.vendor.example/dncalert.aspx" & vbLf, Opened(sLog))
+        Finally
+            IO.File.Delete(sTrialFile)
+        End Try
     End Sub
 
     <Fact>
     Public Sub RegistrationInfoGoesToTheClipboardAndIntoAMailLink()
-        Dim sRoot As String = AppDomain.CurrentDomain.BaseDirectory
-        Do Until IO.File.Exists(IO.Path.Combine(sRoot, "DNC.sln"))
-            sRoot = IO.Path.GetDirectoryName(sRoot.TrimEnd("/"c))
-        Loop
-        Dim sLog As String = IO.Path.GetTempFileName()
-        Environment.SetEnvironmentVariable("IEXPLORE_LOG", sLog)
-        Environment.SetEnvironmentVariable("PATH", IO.Path.Combine(sRoot, "stubs", "browser") & ":" & Environment.GetEnvironmentVariable("PATH"))
+        Dim sLog As String = Browser()
         sClipLic = "CRM stand-in - 5"
         Ui.Messages.Clear()
         Ui.Run(Sub()
@@ -59,13 +99,7 @@ Public Class FormsTests
                    Assert.Equal("CRM stand-in - 5", Clipboard.GetText())
                End Sub)
         Assert.Contains("CRM stand-in - 5", Assert.Single(Ui.Messages))
-        Dim sOpened As String = ""
-        For i As Integer = 1 To 50
-            sOpened = IO.File.ReadAllText(sLog)
-            If sOpened <> "" Then Exit For
-            Threading.Thread.Sleep(100)
-        Next
-        Assert.Equal("mailto:sales@vendor.example?subject=Purchase DNC Alert!&body=CRM stand-in - 5" & vbLf, sOpened)
+        Assert.Equal("mailto:sales@vendor.example?subject=Purchase DNC Alert!&body=CRM stand-in - 5" & vbLf, Opened(sLog))
     End Sub
 
     <Fact>

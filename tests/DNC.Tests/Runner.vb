@@ -93,14 +93,14 @@ Public Module Setting
     Public ReadOnly Folder As String = AppDomain.CurrentDomain.BaseDirectory
     Public ReadOnly Database As String = IO.Path.Combine(Folder, "NoRecall.mdb")
 
-    ''' <summary>Writes the CRM stand-in's answers (its folders exist) and points the DDE stand-in at them.</summary>
-    Public Function Crm(ByVal sAccNo As String, ByVal sPhone As String) As String
+    ''' <summary>Writes the CRM stand-in's answers (its folders exist, unless sSys names another) and points the DDE stand-in at them.</summary>
+    Public Function Crm(ByVal sAccNo As String, ByVal sPhone As String, Optional ByVal sSys As String = "sys") As String
         Dim sRoot As String = IO.Path.Combine(IO.Path.GetTempPath(), "dnc-crm")
         For Each sDir As String In New String() {"sys", "gold", "common"}
             IO.Directory.CreateDirectory(IO.Path.Combine(sRoot, sDir))
         Next
         Dim sFile As String = IO.Path.Combine(sRoot, "crm.txt")
-        IO.File.WriteAllLines(sFile, New String() {"&UserName=MASTER", "&SysDir=" & sRoot & "/sys/", "&GoldDir=" & sRoot & "/gold/", "&CommonDir=" & sRoot & "/common/",
+        IO.File.WriteAllLines(sFile, New String() {"&UserName=MASTER", "&SysDir=" & sRoot & "/" & sSys & "/", "&GoldDir=" & sRoot & "/gold/", "&CommonDir=" & sRoot & "/common/",
                                                     "Contact1->AccountNo=" & sAccNo, "Contact1->Phone1=" & sPhone})
         Environment.SetEnvironmentVariable("DNC_CRM_FILE", sFile)
         Return sRoot
@@ -112,6 +112,29 @@ Public Module Setting
         Dim sFile As String = IO.Path.Combine(sDir, sName)
         IO.File.WriteAllLines(sFile, sLines)
         Return sFile
+    End Function
+
+    ''' <summary>Puts the browser stand-in first on PATH with a new log of the addresses it opens; returns the log.</summary>
+    Public Function Browser() As String
+        Dim sRoot As String = Folder
+        Do Until IO.File.Exists(IO.Path.Combine(sRoot, "DNC.sln"))
+            sRoot = IO.Path.GetDirectoryName(sRoot.TrimEnd("/"c))
+        Loop
+        Dim sLog As String = IO.Path.GetTempFileName()
+        Environment.SetEnvironmentVariable("IEXPLORE_LOG", sLog)
+        Environment.SetEnvironmentVariable("PATH", IO.Path.Combine(sRoot, "stubs", "browser") & ":" & Environment.GetEnvironmentVariable("PATH"))
+        Return sLog
+    End Function
+
+    ''' <summary>What the browser stand-in was asked to open, waiting up to five seconds for it.</summary>
+    Public Function Opened(ByVal sLog As String) As String
+        Dim sOpened As String = ""
+        For i As Integer = 1 To 50
+            sOpened = IO.File.ReadAllText(sLog)
+            If sOpened <> "" Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Return sOpened
     End Function
 
     Public Sub EmptyDatabase()
