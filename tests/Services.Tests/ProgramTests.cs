@@ -48,7 +48,7 @@ namespace Broker.Tests
                 Thread.Sleep(1000);
                 Process.Start("kill", $"-TERM {broker.Id}").WaitForExit();
                 Assert.True(broker.WaitForExit(5000), "the broker did not stop");
-                broker.WaitForExit();
+                broker.WaitForExit(); // and for its last output lines to reach the log
                 Assert.True(await Task.WhenAny(next, Task.Delay(5000)) == next, "the stream stayed open");
                 Assert.True(next.IsFaulted || !next.Result);
                 Assert.Contains("Service shut down", System.IO.File.ReadAllText(System.IO.Path.Combine(System.IO.Path.GetTempPath(), "broker-stop.log")));
