@@ -46,10 +46,15 @@ namespace IOTDevice
 
         private readonly TransportType transportType = TransportType.Mqtt;
         /// <summary>
-        /// One source shared by the receive and heartbeat loops; once Close cancels it, a later
-        /// Connect starts loops that exit at once.
+        /// One source shared by the receive and heartbeat loops; each Connect cancels the last one
+        /// and starts its loops on a new one.
         /// </summary>
-        private readonly CancellationTokenSource cts = new CancellationTokenSource();
+        private CancellationTokenSource cts = new CancellationTokenSource();
+        /// <summary>
+        /// Linked to cts; StartHeatbeating replaces it and a twin update that disables heartbeats
+        /// cancels it.
+        /// </summary>
+        private CancellationTokenSource heartbeatCts = new CancellationTokenSource();
        
         /// <summary>
         /// Passed to Task.Delay as milliseconds, so the default 900 means 0.9 seconds between
@@ -111,11 +116,14 @@ namespace IOTDevice
                 Connecting = true;
                 Log.Debug("IOT: Connecting");
                 DeviceId = deviceId;
+                cts.Cancel();
+                cts = new CancellationTokenSource();
 
                 var connectionString = CreateConnectionString(deviceId, key);
 
                 // Passing null transport settings lets the SDK build defaults for the chosen MQTT
-                // transport.
+                // transport. The previous client is released first.
+                deviceClient?.Dispose();
                 deviceClient = DeviceClient.CreateFromConnectionString(connectionString, transportType, null);
                 // Registered before OpenAsync so the first Connected transition raises
                 // OnStatusChanged.
@@ -128,8 +136,8 @@ namespace IOTDevice
                 await deviceClient.SetDesiredPropertyUpdateCallbackAsync(OnDesiredPropertyChanged, deviceClient);
 
                 // On first connect HeartbeatEnabled is still false unless FetchProperties ran
-                // earlier, so heartbeats start only on a later Connect or an explicit
-                // StartHeatbeating.
+                // earlier, so heartbeats start only on a later Connect, an explicit
+                // StartHeatbeating or a twin update that enables them.
                 if (HeartbeatEnabled)
                 {
                     await StartHeatbeating();
@@ -137,9 +145,10 @@ namespace IOTDevice
 
                 // Fire-and-forget; exceptions escaping the loop end up as unobserved task
                 // exceptions.
+                var token = cts.Token;
                 _ = System.Threading.Tasks.Task.Run(async () =>
                 {
-                    await ReceiveMessages(cts.Token);
+                    await ReceiveMessages(token);
                 });
 
                 Running = true;
@@ -148,8 +157,8 @@ namespace IOTDevice
             }
             catch (IotHubCommunicationException ex)
             {
-                // Returns false rather than throwing; the client built above is kept even though
-                // it failed to open.
+                // Returns false rather than throwing; the client built above is kept, and released
+                // by the next Connect or Dispose.
                 Running = false;
                 var socketEx = ex.InnerException as SocketException;
 
@@ -197,12 +206,18 @@ namespace IOTDevice
             try
             {
                 var setting = desiredProperties["heartbeatConfig"];
+                var enabled = HeartbeatEnabled;
                 // Relies on dynamic conversion of the twin values; a missing key or wrong type
                 // throws and the empty catch keeps the previous values.
                 HeartbeatEnabled = setting["enabled"];
                 HeartbeatInterval = setting["interval"];
 
                 Log.Debug($"Heartbeat: {HeartbeatEnabled}, {HeartbeatInterval}");
+                // While connected, switching heartbeats on or off starts or stops their loop.
+                if (Running && HeartbeatEnabled != enabled)
+                {
+                    if (HeartbeatEnabled) await StartHeatbeating(); else heartbeatCts.Cancel();
+                }
             }
             catch { }
         }
@@ -218,14 +233,18 @@ namespace IOTDevice
 
         public async System.Threading.Tasks.Task StartHeatbeating()
         {
+            heartbeatCts.Cancel();
+            heartbeatCts = CancellationTokenSource.CreateLinkedTokenSource(cts.Token);
+            var token = heartbeatCts.Token;
             _ = System.Threading.Tasks.Task.Run(async () =>
             {
-                await SendHeartbeat(cts.Token);
+                await SendHeartbeat(token);
             });
         }
 
         public async System.Threading.Tasks.Task Disconnect()
         {
+            cts.Cancel();
             await deviceClient.CloseAsync();
 
             Running = false;
@@ -271,7 +290,8 @@ namespace IOTDevice
 
         public void Dispose()
         {
-            deviceClient.Dispose();
+            cts.Cancel();
+            deviceClient?.Dispose();
         }
 
         private System.Threading.Tasks.Task<MethodResponse> ReceiveInvoke(MethodRequest methodRequest, object userContext)

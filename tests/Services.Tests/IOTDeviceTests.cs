@@ -65,9 +65,44 @@ namespace Broker.Tests
             Assert.True(await client.Connect(urn, key));
             Assert.True(client.IsConnected && client.Running);
             Assert.True((bool)Device(urn)["Connected"]);
+            var received = 0;
+            await client.AddMessageCallback<ReregisterMessage>(m => received++);
             await client.Disconnect();
             Assert.Equal(new[] { true, false }, statuses);
             Assert.False((bool)Device(urn)["Connected"]);
+            // Disconnecting stops the receive loop too.
+            await services.Cloud.PostAsync($"/admin/devices/{urn}/messages", Services.Json(@"{""Type"":""ReregisterMessage""}"));
+            Thread.Sleep(1500);
+            Assert.Equal(0, received);
+        }
+
+        [Fact]
+        public async Task ConnectingAgainReplacesTheClientAndItsLoops()
+        {
+            var urn = "urn:test:reconnect";
+            var key = await Register(urn);
+            await services.Cloud.PutAsync($"/admin/devices/{urn}/twin", Services.Json(@"{""heartbeatConfig"":{""enabled"":true,""interval"":1000}}"));
+            using var client = new IOTClient(Log);
+            Assert.True(await client.Connect(urn, key));
+            await client.FetchProperties();
+            Assert.True(await client.Connect(urn, key));
+            Assert.True(await client.Connect(urn, key));
+            // Only the last client answers methods, and one heartbeat loop runs.
+            await client.AddInvokeCallback<DNCPostMessage>(m => ("ok", 200));
+            for (int i = 0; i < 4; i++) Assert.Equal(200, (int)(await Invoke(urn, "DNCPostMessage", "{}"))["Status"]);
+            int Beats() => Device(urn)["Events"].Count(e => (string)e["Properties"]["Type"] == "HeartbeatMessage");
+            var before = Beats();
+            Thread.Sleep(3000);
+            Assert.InRange(Beats() - before, 1, 4);
+
+            // After Close, a new Connect starts loops that receive again.
+            await client.Close();
+            Assert.True(await client.Connect(urn, key));
+            var reregistered = new TaskCompletionSource<bool>();
+            await client.AddMessageCallback<ReregisterMessage>(m => reregistered.TrySetResult(true));
+            await services.Cloud.PostAsync($"/admin/devices/{urn}/messages", Services.Json(@"{""Type"":""ReregisterMessage""}"));
+            Assert.Same(reregistered.Task, await Task.WhenAny(reregistered.Task, Task.Delay(15000)));
+            await client.Close();
         }
 
         [Fact]
@@ -95,10 +130,18 @@ namespace Broker.Tests
             int Beats() => Device(urn)["Events"].Count(e => (string)e["Properties"]["Type"] == "HeartbeatMessage");
             Services.Until(() => Beats() >= 3, 10);
 
-            await services.Cloud.PutAsync($"/admin/devices/{urn}/twin", Services.Json(@"{""heartbeatConfig"":{""enabled"":true,""interval"":0}}"));
-            Services.Until(() => client.HeartbeatInterval == 0, 15);
+            // A twin update alone stops heartbeats, and starts them again.
+            await services.Cloud.PutAsync($"/admin/devices/{urn}/twin", Services.Json(@"{""heartbeatConfig"":{""enabled"":false,""interval"":100}}"));
+            Services.Until(() => !client.HeartbeatEnabled, 15);
             Thread.Sleep(500);
             var stopped = Beats();
+            Thread.Sleep(1000);
+            Assert.Equal(stopped, Beats());
+
+            await services.Cloud.PutAsync($"/admin/devices/{urn}/twin", Services.Json(@"{""heartbeatConfig"":{""enabled"":true,""interval"":0}}"));
+            Services.Until(() => Beats() > stopped, 15);
+            Thread.Sleep(500);
+            stopped = Beats();
             Thread.Sleep(1000);
             Assert.Equal(stopped, Beats());
             await client.Close();
