@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Concurrent;
 using System.Collections.Generic;
 using System.Linq;
 using System.Net;
@@ -15,7 +16,7 @@ namespace Broker
     {
         private readonly bool IsOSX;
         private readonly HashSet<string> EndpointNames = new HashSet<string>();
-        private readonly List<global::DNC.ClientRegistration> Clients = new List<global::DNC.ClientRegistration>();
+        private readonly ConcurrentBag<global::DNC.ClientRegistration> Clients = new ConcurrentBag<global::DNC.ClientRegistration>();
         private UdpClient UDPClient;
 
         public AudioHandler(bool isOSX)

@@ -122,13 +122,14 @@ namespace Broker
                 }
             }
 
-            if (Process != null)
+            var tracked = Process;
+            if (tracked != null)
             {
                 // Gives the tracked process up to 3 seconds to exit before killing it, then
                 // forgets it either way.
-                if (!Process.WaitForExit(3000))
+                if (!tracked.WaitForExit(3000))
                 {
-                    Kill(Process);
+                    Kill(tracked);
                 }
 
                 Process = null;
@@ -194,7 +195,7 @@ namespace Broker
 
                     // Needed for the Exited event to fire.
                     Process.EnableRaisingEvents = true;
-                    Process.Exited += (object e, EventArgs a) => { Process_Exited(); };
+                    Process.Exited += (object e, EventArgs a) => { Process_Exited((Process)e); };
                     Process.ErrorDataReceived += (object e, DataReceivedEventArgs a) => { Process_Output(a); };
                     Process.OutputDataReceived += (object e, DataReceivedEventArgs a) => { Process_Output(a); };
 
@@ -227,20 +228,20 @@ namespace Broker
         }
 
         /// <summary>
-        /// Runs on an event thread, outside Lock. ExitCode can throw if Process has already been
-        /// replaced or cleared, in which case 0 is logged.
+        /// Runs on an event thread, outside Lock. It forgets the process only while that is still
+        /// the tracked one, so a newer one that Notify started stays tracked.
         /// </summary>
-        private static void Process_Exited()
+        private static void Process_Exited(Process exited)
         {
             var exit = 0;
             try
             {
-                exit = Process.ExitCode;
+                exit = exited.ExitCode;
             }
             catch { }
             Logger.Log.Debug("Process exited " + exit);
 
-            Process = null;
+            System.Threading.Interlocked.CompareExchange(ref Process, null, exited);
         }
 
         private static void Process_Output(DataReceivedEventArgs e)

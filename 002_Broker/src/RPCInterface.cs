@@ -13,6 +13,9 @@ namespace Broker
     /// </summary>
     class RPCInterface : Interface.InterfaceBase
     {
+        /// <summary>Each user's latest open stream; only that one ends the user's connection.</summary>
+        private readonly ConcurrentDictionary<string, Grpc.Core.ServerCallContext> NotificationStreams = new ConcurrentDictionary<string, Grpc.Core.ServerCallContext>();
+        private readonly ConcurrentDictionary<string, Grpc.Core.ServerCallContext> SettingsStreams = new ConcurrentDictionary<string, Grpc.Core.ServerCallContext>();
         private readonly ConcurrentDictionary<string, BlockingCollection<Notification>> NotificationQueues = new ConcurrentDictionary<string, BlockingCollection<Notification>>();
         private readonly ConcurrentDictionary<string, BlockingCollection<Settings>> SettingsQueues = new ConcurrentDictionary<string, BlockingCollection<Settings>>();
 
@@ -71,14 +74,14 @@ namespace Broker
             return new LoginReply
             {
                 Success = !string.IsNullOrEmpty(token),
-                Token = token
+                Token = token ?? ""
             };
         }
 
         /// <summary>
         /// Streams queued notifications to one user until the call is cancelled. Waiting 500 ms per
-        /// take lets the loop notice a disconnect. When the call ends, the user is reported
-        /// disconnected and the queue is removed along with anything still in it.
+        /// take lets the loop notice a disconnect. When the user's latest call ends, the user is
+        /// reported disconnected and the queue is removed along with anything still in it.
         /// </summary>
         public override async Task GetNotification(NotificationRequest request, Grpc.Core.IServerStreamWriter<Notification> responseStream, Grpc.Core.ServerCallContext context)
         {
@@ -88,10 +91,11 @@ namespace Broker
                             + ". Method: " + context.Method
                             + ". Requested by: " + request.Username + ".");
             Program.OnClientConnected(user, null);
+            NotificationStreams[user] = context;
             try
             {
                 // add the user to our queue lookup if they don't already exist
-                if (!NotificationQueues.ContainsKey(user) && !NotificationQueues.TryAdd(user, new BlockingCollection<Notification>()))
+                if (!NotificationQueues.TryAdd(user, new BlockingCollection<Notification>()) && !NotificationQueues.ContainsKey(user))
                 {
                     Logger.Log.Warn("Failed to add new notification queue for " + user);
                     return;
@@ -109,6 +113,8 @@ namespace Broker
                 }
             }
             catch {}
+            // A stream that the user's reconnect replaced leaves the newer one's queue alone.
+            if (!NotificationStreams.TryRemove(new KeyValuePair<string, Grpc.Core.ServerCallContext>(user, context))) return;
             Program.OnClientDisconnected(user);
             global::System.Collections.Concurrent.BlockingCollection<Notification> _;
             if (NotificationQueues.TryRemove(user, out _)) { Logger.Log.Debug($"Removed notification queue for {user}"); }
@@ -126,7 +132,7 @@ namespace Broker
                 // add the notificiation to the user's queue
                 try
                 {
-                    if (!NotificationQueues.ContainsKey(client.Username) && !NotificationQueues.TryAdd(client.Username, new BlockingCollection<Notification>()))
+                    if (!NotificationQueues.TryAdd(client.Username, new BlockingCollection<Notification>()) && !NotificationQueues.ContainsKey(client.Username))
                     {
                         Logger.Log.Warn($"Failed to add new queue for {client.Username}; not storing notification [{noti?.Instance}]");
                         return queued;
@@ -160,10 +166,11 @@ namespace Broker
                             + ". Method: " + context.Method
                             + ". Requested by: " + request.Username + ".");
             Program.OnClientConnected(user, null);
+            SettingsStreams[user] = context;
             try
             {
                 // add the user to our queue lookup if they don't already exist
-                if (!SettingsQueues.ContainsKey(user) && !SettingsQueues.TryAdd(user, new BlockingCollection<Settings>()))
+                if (!SettingsQueues.TryAdd(user, new BlockingCollection<Settings>()) && !SettingsQueues.ContainsKey(user))
                 {
                     Logger.Log.Warn("Failed to add new settings queue for " + user);
                     return;
@@ -184,6 +191,7 @@ namespace Broker
                 }
             }
             catch {}
+            if (!SettingsStreams.TryRemove(new KeyValuePair<string, Grpc.Core.ServerCallContext>(user, context))) return;
             Program.OnClientDisconnected(user);
             global::System.Collections.Concurrent.BlockingCollection<Settings> _;
             if (SettingsQueues.TryRemove(user, out _)) { Logger.Log.Debug($"Removed settings queue for {user}"); }
@@ -201,7 +209,7 @@ namespace Broker
                 // add the settings to the user's queue
                 try 
                 {
-                    if (!SettingsQueues.ContainsKey(client.Username) && !SettingsQueues.TryAdd(client.Username, new BlockingCollection<Settings>()))
+                    if (!SettingsQueues.TryAdd(client.Username, new BlockingCollection<Settings>()) && !SettingsQueues.ContainsKey(client.Username))
                     {
                         Logger.Log.Warn($"Failed to add new queue for {client.Username}; not storing {server?.Ip} settings");
                         return queued;

@@ -113,7 +113,7 @@ namespace Broker
                 }
                 // Exits the process so it can be restarted; Dispose gets at most 5 seconds before
                 // the exit.
-                if (e.InnerException != null && e.InnerException.Message.Contains("FileNotFoundException"))
+                if (e.InnerException is System.IO.FileNotFoundException)
                 {
                     // for some reason ncalc sometimes throws a file not found exception on a trigger after a long period of time
                     Logger.Log.Warn("File not found exception; attempting restart");

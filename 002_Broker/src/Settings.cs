@@ -80,7 +80,8 @@ namespace Broker
                 Ip != other.Ip ||
                 this.AccountId != other.AccountId ||
                 this.RemoteKey != other.RemoteKey ||
-                this.Version != other.Version;
+                this.Version != other.Version ||
+                this.EnforceProvisioning != other.EnforceProvisioning;
         }
     }
 }

@@ -92,11 +92,17 @@ namespace Broker.Tests
         [Fact]
         public async Task PostedNotificationReachesConnectedUsersOnlyAndRespondGoesBackToItsServer()
         {
+            // dave reconnects: his first stream ends after the second has opened.
+            using var daveFirst = new CancellationTokenSource();
+            var daveFirstStream = services.Stream<NotificationRequest, Notification>("GetNotification", new NotificationRequest { Username = "dave" }, daveFirst.Token);
+            Thread.Sleep(500);
             using var dave = new CancellationTokenSource();
             using var daveStream = services.Stream<NotificationRequest, Notification>("GetNotification", new NotificationRequest { Username = "dave" }, dave.Token);
             using var erin = new CancellationTokenSource();
             var erinStream = services.Stream<NotificationRequest, Notification>("GetNotification", new NotificationRequest { Username = "erin" }, erin.Token);
             Thread.Sleep(1000);
+            daveFirst.Cancel();
+            daveFirstStream.Dispose();
             erin.Cancel();
             erinStream.Dispose();
             Thread.Sleep(1500);
