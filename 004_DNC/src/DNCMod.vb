@@ -69,7 +69,7 @@ Module DNCMod
     'declared explicitly in GMADO.bas file.
     '
     Structure GMWStr
-        Dim Ptr As Long
+        Dim Ptr As IntPtr
     End Structure
 
     Structure GMLicInfo
@@ -93,9 +93,9 @@ Module DNCMod
     'Declares for external DLLs
     '------------------------------------------------------------------------------------------------------------------------
     Public Declare Function GMW_LoadBDE Lib "gm6s32.dll" (ByVal strSysDir As String, ByVal strGoldDir As String, ByVal strCommonDir As String, ByVal strUser As String, ByVal strPassword As String) As Integer
-    Public Declare Function GMW_UnloadBDE Lib "gm6s32.dll" () As Long
+    Public Declare Function GMW_UnloadBDE Lib "gm6s32.dll" () As Integer
     Public Declare Function GMW_Login Lib "gm6s32.dll" (ByRef strUser As String, ByRef strPassword As String, ByRef strSQLUser As String, ByRef strSQLPassword As String) As Integer
-    Public Declare Function GMW_Logout Lib "gm6s32.dll" () As Long
+    Public Declare Function GMW_Logout Lib "gm6s32.dll" () As Integer
     '
     '
     'Multi-User login
@@ -108,90 +108,90 @@ Module DNCMod
     '
     '
     Public Declare Function GMW_MULogin Lib "gm6s32.dll" (ByRef strUser As String, ByRef strPassword As String, ByRef strSQLUser As String, ByRef strSQLPassword As String, ByRef strCommonDir As String) As Integer
-    Public Declare Function GMW_MULogout Lib "gm6s32.dll" (ByVal nSessionID As Long) As Integer
-    Public Declare Function GMW_MUBeginSession Lib "gm6s32.dll" (ByVal nSessionID As Long) As Integer
+    Public Declare Function GMW_MULogout Lib "gm6s32.dll" (ByVal nSessionID As Integer) As Integer
+    Public Declare Function GMW_MUBeginSession Lib "gm6s32.dll" (ByVal nSessionID As Integer) As Integer
     Public Declare Function GMW_SetSQLUserPass Lib "gm6s32.dll" (ByVal strUserName As String, ByVal strPassword As String) As Integer
     Public Declare Function GMW_GetLicenseInfo Lib "gm6s32.dll" (ByRef LicInfo As GMLicInfo) As Integer
     '
     Public Declare Function GMW_DS_Query Lib "gm6s32.dll" (ByRef strSQL As String, ByRef strFilter As String, ByRef strFDlm As String, ByRef strRDlm As String) As Integer
     Public Declare Function GMW_DS_Range Lib "gm6s32.dll" (ByRef strTable As String, ByRef strTag As String, ByRef strTopLimit As String, ByRef strBotLimit As String, ByRef strFields As String, ByRef strFilter As String, ByRef strFDlm As String, ByRef strRDlm As String) As Integer
-    Public Declare Function GMW_DS_Fetch Lib "gm6s32.dll" (ByVal iHandle As Long, ByRef strbuf As String, ByVal iBufSize As Long, ByVal nGetRecs As Long) As Integer
-    Public Declare Function GMW_DS_Close Lib "gm6s32.dll" (ByVal iHandle As Long) As Integer
-    Public Declare Function GMW_SQLStream Lib "gm6s32.dll" (ByRef szSQL As String, ByRef szFilter As String, ByVal nStartRec As Long, ByVal nGetRecs As Long, ByRef szBuf As String, ByVal iBufSize As Long, ByRef szFDlm As String, ByRef szRDlm As String) As Integer
+    Public Declare Function GMW_DS_Fetch Lib "gm6s32.dll" (ByVal iHandle As Integer, ByRef strbuf As String, ByVal iBufSize As Integer, ByVal nGetRecs As Integer) As Integer
+    Public Declare Function GMW_DS_Close Lib "gm6s32.dll" (ByVal iHandle As Integer) As Integer
+    Public Declare Function GMW_SQLStream Lib "gm6s32.dll" (ByRef szSQL As String, ByRef szFilter As String, ByVal nStartRec As Integer, ByVal nGetRecs As Integer, ByRef szBuf As String, ByVal iBufSize As Integer, ByRef szFDlm As String, ByRef szRDlm As String) As Integer
     Public Declare Function GMW_DB_Open Lib "gm6s32.dll" (ByVal strTableName As String) As Integer
-    Public Declare Function GMW_DB_Close Lib "gm6s32.dll" (ByVal lArea As Long) As Integer
-    Public Declare Function GMW_DB_Append Lib "gm6s32.dll" (ByVal lArea As Long, ByVal strRecID As String) As Integer
-    Public Declare Function GMW_DB_Replace Lib "gm6s32.dll" (ByVal lArea As Long, ByVal strField As String, ByVal strData As String, ByVal iAddTo As Long) As Integer
-    Public Declare Function GMW_DB_Delete Lib "gm6s32.dll" (ByVal lArea As Long) As Integer
-    Public Declare Function GMW_DB_Unlock Lib "gm6s32.dll" (ByVal lArea As Long) As Integer
-    Public Declare Function GMW_DB_Read Lib "gm6s32.dll" (ByVal lArea As Long, ByRef strField As String, ByRef strbuf As String, ByVal lBufSize As Long) As Integer
-    Public Declare Function GMW_DB_Top Lib "gm6s32.dll" (ByVal lArea As Long) As Long
-    Public Declare Function GMW_DB_Bottom Lib "gm6s32.dll" (ByVal lArea As Long) As Long
-    Public Declare Function GMW_DB_SetOrder Lib "gm6s32.dll" (ByVal lArea As Long, ByRef strTag As String) As Integer
-    Public Declare Function GMW_DB_Seek Lib "gm6s32.dll" (ByVal lArea As Long, ByRef strParam As String) As Integer
-    Public Declare Function GMW_DB_Skip Lib "gm6s32.dll" (ByVal lArea As Long, ByVal lSkip As Long) As Integer
-    Public Declare Function GMW_DB_Goto Lib "gm6s32.dll" (ByVal lArea As Long, ByVal strRecNo As String) As Integer
-    Public Declare Function GMW_DB_Move Lib "gm6s32.dll" (ByVal lArea As Long, ByRef strCommand As String, ByRef strParam As String) As Integer
-    Public Declare Function GMW_DB_Search Lib "gm6s32.dll" (ByVal lArea As Long, ByRef strExpr As String, ByRef strRecID As String) As Integer
-    Public Declare Function GMW_DB_Filter Lib "gm6s32.dll" (ByVal lArea As Long, ByRef strFilterExpr As String) As Integer
-    Public Declare Function GMW_DB_Range Lib "gm6s32.dll" (ByVal lArea As Long, ByRef strMin As String, ByRef strMax As String, ByRef strTag As String) As Integer
-    Public Declare Function GMW_DB_RecNo Lib "gm6s32.dll" (ByVal lArea As Long, ByRef strRecID As String) As Integer
-    Public Declare Function GMW_DB_IsSQL Lib "gm6s32.dll" (ByVal lArea As Long) As Integer
+    Public Declare Function GMW_DB_Close Lib "gm6s32.dll" (ByVal lArea As Integer) As Integer
+    Public Declare Function GMW_DB_Append Lib "gm6s32.dll" (ByVal lArea As Integer, ByVal strRecID As String) As Integer
+    Public Declare Function GMW_DB_Replace Lib "gm6s32.dll" (ByVal lArea As Integer, ByVal strField As String, ByVal strData As String, ByVal iAddTo As Integer) As Integer
+    Public Declare Function GMW_DB_Delete Lib "gm6s32.dll" (ByVal lArea As Integer) As Integer
+    Public Declare Function GMW_DB_Unlock Lib "gm6s32.dll" (ByVal lArea As Integer) As Integer
+    Public Declare Function GMW_DB_Read Lib "gm6s32.dll" (ByVal lArea As Integer, ByRef strField As String, ByRef strbuf As String, ByVal lBufSize As Integer) As Integer
+    Public Declare Function GMW_DB_Top Lib "gm6s32.dll" (ByVal lArea As Integer) As Integer
+    Public Declare Function GMW_DB_Bottom Lib "gm6s32.dll" (ByVal lArea As Integer) As Integer
+    Public Declare Function GMW_DB_SetOrder Lib "gm6s32.dll" (ByVal lArea As Integer, ByRef strTag As String) As Integer
+    Public Declare Function GMW_DB_Seek Lib "gm6s32.dll" (ByVal lArea As Integer, ByRef strParam As String) As Integer
+    Public Declare Function GMW_DB_Skip Lib "gm6s32.dll" (ByVal lArea As Integer, ByVal lSkip As Integer) As Integer
+    Public Declare Function GMW_DB_Goto Lib "gm6s32.dll" (ByVal lArea As Integer, ByVal strRecNo As String) As Integer
+    Public Declare Function GMW_DB_Move Lib "gm6s32.dll" (ByVal lArea As Integer, ByRef strCommand As String, ByRef strParam As String) As Integer
+    Public Declare Function GMW_DB_Search Lib "gm6s32.dll" (ByVal lArea As Integer, ByRef strExpr As String, ByRef strRecID As String) As Integer
+    Public Declare Function GMW_DB_Filter Lib "gm6s32.dll" (ByVal lArea As Integer, ByRef strFilterExpr As String) As Integer
+    Public Declare Function GMW_DB_Range Lib "gm6s32.dll" (ByVal lArea As Integer, ByRef strMin As String, ByRef strMax As String, ByRef strTag As String) As Integer
+    Public Declare Function GMW_DB_RecNo Lib "gm6s32.dll" (ByVal lArea As Integer, ByRef strRecID As String) As Integer
+    Public Declare Function GMW_DB_IsSQL Lib "gm6s32.dll" (ByVal lArea As Integer) As Integer
     Public Declare Function GMW_DB_QuickSeek Lib "gm6s32.dll" (ByRef strTableName As String, ByRef strIndex As String, ByRef strSeekValue As String, ByRef strRecID As String) As Integer
-    Public Declare Function GMW_DB_QuickRead Lib "gm6s32.dll" (ByRef strTableName As String, ByRef strRecID As String, ByRef strField As String, ByRef strValue As String, ByVal iLen As Long) As Integer
+    Public Declare Function GMW_DB_QuickRead Lib "gm6s32.dll" (ByRef strTableName As String, ByRef strRecID As String, ByRef strField As String, ByRef strValue As String, ByVal iLen As Integer) As Integer
     Public Declare Function GMW_DB_QuickReplace Lib "gm6s32.dll" (ByRef strTableName As String, ByRef strRecID As String, ByRef strField As String, ByRef strValue As String, ByVal iAddTo As Integer) As Integer
     Public Declare Function GMW_SyncStamp Lib "gm6s32.dll" (ByRef strStamp As String, ByRef strOutBuf As String) As Integer
     Public Declare Function GMW_UpdateSyncLog Lib "gm6s32.dll" (ByRef strTable As String, ByRef strRecID As String, ByRef strField As String, ByRef strAction As String) As Integer
-    Public Declare Function GMW_ReadImpTLog Lib "gm6s32.dll" (ByRef strFile As String, ByVal lDelWhenDone As Long, ByRef strStatus As String) As Integer
+    Public Declare Function GMW_ReadImpTLog Lib "gm6s32.dll" (ByRef strFile As String, ByVal lDelWhenDone As Integer, ByRef strStatus As String) As Integer
     Public Declare Function GMW_NewRecID Lib "gm6s32.dll" (ByRef strRecID As String, ByRef strUser As String) As GMWStr
     Public Declare Function GMW_HistAccess Lib "gm6s32.dll" (ByRef szRecType As String, ByRef szUserID As String) As Integer
-    Public Declare Sub CopyMemory Lib "kernel32" Alias "RtlMoveMemory" (ByRef Dest As String, ByVal Src As Double, ByVal Length As Long)
-    Public Declare Function lstrlen Lib "kernel32" Alias "lstrlenA" (ByVal gmstrptr As Long) As Integer
+    Public Declare Sub CopyMemory Lib "kernel32" Alias "RtlMoveMemory" (ByVal Dest As String, ByVal Src As IntPtr, ByVal Length As Integer)
+    Public Declare Function lstrlen Lib "kernel32" Alias "lstrlenA" (ByVal gmstrptr As IntPtr) As Integer
     '
     'GoldMine EAI
     '
-    Public Declare Function GMW_Execute Lib "gm6s32.dll" (ByRef strFuncName As String, ByVal hgmnv As Long) As Integer
-    Public Declare Function GMW_NV_Create Lib "gm6s32.dll" () As Long
-    Public Declare Function GMW_NV_CreateCopy Lib "gm6s32.dll" (ByVal hgmnv As Long) As Integer
-    Public Declare Sub GMW_NV_Delete Lib "gm6s32.dll" (ByVal hgmnv As Long)
-    Public Declare Sub GMW_NV_Copy Lib "gm6s32.dll" (ByVal hgmnvDestination As Long, ByVal hgmnvSource As Long)
-    Public Declare Function GMW_NV_GetValueType Lib "gm6s32.dll" (ByVal hgmnv As Long, ByRef strName As String) As GMWNVValueType
-    Public Declare Function GMW_NV_GetValue Lib "gm6s32.dll" (ByVal hgmnv As Long, ByRef strName As String, ByRef strDefaultValue As String) As GMWStr
-    Public Declare Sub GMW_NV_SetValue Lib "gm6s32.dll" (ByVal hgmnv As Long, ByRef strName As String, ByRef strValue As String)
-    Public Declare Function GMW_NV_GetNvValue Lib "gm6s32.dll" (ByVal hgmnv As Long, ByRef strName As String) As Long
-    Public Declare Sub GMW_NV_SetNvValue Lib "gm6s32.dll" (ByVal hgmnv As Long, ByRef strName As String, ByVal hgmnvValue As Long)
-    Public Declare Function GMW_NV_SetEmptyNvValue Lib "gm6s32.dll" (ByVal hgmnv As Long, ByRef strName As String) As Long
-    Public Declare Sub GMW_NV_SetStr Lib "gm6s32.dll" (ByVal hgmnv As Long, ByRef strDlmName As String, ByRef strDlmVal As String, ByRef strData As String)
-    Public Declare Function GMW_NV_NameExists Lib "gm6s32.dll" (ByVal hgmnv As Long, ByRef strName As String) As Integer
-    Public Declare Sub GMW_NV_EraseName Lib "gm6s32.dll" (ByVal hgmnv As Long, ByRef strName As String)
-    Public Declare Sub GMW_NV_EraseAll Lib "gm6s32.dll" (ByVal hgmnv As Long)
-    Public Declare Function GMW_NV_Count Lib "gm6s32.dll" (ByVal hgmnv As Long) As Integer
-    Public Declare Function GMW_NV_GetValueTypeFromIndex Lib "gm6s32.dll" (ByVal hgmnv As Long, ByVal index As Long) As Integer
-    Public Declare Function GMW_NV_GetNameFromIndex Lib "gm6s32.dll" (ByVal hgmnv As Long, ByVal index As Long) As GMWStr
-    Public Declare Function GMW_NV_GetValueFromIndex Lib "gm6s32.dll" (ByVal hgmnv As Long, ByVal index As Long) As GMWStr
-    Public Declare Function GMW_NV_GetMultiValueCount Lib "gm6s32.dll" (ByVal hgmnv As Long, ByRef strName As String) As Integer
-    Public Declare Function GMW_NV_GetMultiValue Lib "gm6s32.dll" (ByVal hgmnv As Long, ByRef strName As String, ByVal n As Long, ByRef strDefaultValue As String) As GMWStr
-    Public Declare Function GMW_NV_GetMultiNvValue Lib "gm6s32.dll" (ByVal hgmnv As Long, ByRef strName As String, ByVal n As Long) As Integer
-    Public Declare Function GMW_NV_AppendValue Lib "gm6s32.dll" (ByVal hgmnv As Long, ByRef strName As String, ByRef strValue As String) As Integer
-    Public Declare Function GMW_NV_AppendNvValue Lib "gm6s32.dll" (ByVal hgmnv As Long, ByRef strName As String, ByVal hgmnvValue As Long) As Integer
-    Public Declare Function GMW_NV_AppendEmptyNvValue Lib "gm6s32.dll" (ByVal hgmnv As Long, ByRef strName As String) As Integer
-    Public Declare Function GMW_NV_GetRoot Lib "gm6s32.dll" (ByVal hgmnv As Long) As Integer
-    Public Declare Function GMW_NV_GetParent Lib "gm6s32.dll" (ByVal hgmnv As Long) As Integer
-    Public Declare Function GMW_NV_IsRoot Lib "gm6s32.dll" (ByVal hgmnv As Long) As Integer
+    Public Declare Function GMW_Execute Lib "gm6s32.dll" (ByRef strFuncName As String, ByVal hgmnv As Integer) As Integer
+    Public Declare Function GMW_NV_Create Lib "gm6s32.dll" () As Integer
+    Public Declare Function GMW_NV_CreateCopy Lib "gm6s32.dll" (ByVal hgmnv As Integer) As Integer
+    Public Declare Sub GMW_NV_Delete Lib "gm6s32.dll" (ByVal hgmnv As Integer)
+    Public Declare Sub GMW_NV_Copy Lib "gm6s32.dll" (ByVal hgmnvDestination As Integer, ByVal hgmnvSource As Integer)
+    Public Declare Function GMW_NV_GetValueType Lib "gm6s32.dll" (ByVal hgmnv As Integer, ByRef strName As String) As GMWNVValueType
+    Public Declare Function GMW_NV_GetValue Lib "gm6s32.dll" (ByVal hgmnv As Integer, ByRef strName As String, ByRef strDefaultValue As String) As GMWStr
+    Public Declare Sub GMW_NV_SetValue Lib "gm6s32.dll" (ByVal hgmnv As Integer, ByRef strName As String, ByRef strValue As String)
+    Public Declare Function GMW_NV_GetNvValue Lib "gm6s32.dll" (ByVal hgmnv As Integer, ByRef strName As String) As Integer
+    Public Declare Sub GMW_NV_SetNvValue Lib "gm6s32.dll" (ByVal hgmnv As Integer, ByRef strName As String, ByVal hgmnvValue As Integer)
+    Public Declare Function GMW_NV_SetEmptyNvValue Lib "gm6s32.dll" (ByVal hgmnv As Integer, ByRef strName As String) As Integer
+    Public Declare Sub GMW_NV_SetStr Lib "gm6s32.dll" (ByVal hgmnv As Integer, ByRef strDlmName As String, ByRef strDlmVal As String, ByRef strData As String)
+    Public Declare Function GMW_NV_NameExists Lib "gm6s32.dll" (ByVal hgmnv As Integer, ByRef strName As String) As Integer
+    Public Declare Sub GMW_NV_EraseName Lib "gm6s32.dll" (ByVal hgmnv As Integer, ByRef strName As String)
+    Public Declare Sub GMW_NV_EraseAll Lib "gm6s32.dll" (ByVal hgmnv As Integer)
+    Public Declare Function GMW_NV_Count Lib "gm6s32.dll" (ByVal hgmnv As Integer) As Integer
+    Public Declare Function GMW_NV_GetValueTypeFromIndex Lib "gm6s32.dll" (ByVal hgmnv As Integer, ByVal index As Integer) As Integer
+    Public Declare Function GMW_NV_GetNameFromIndex Lib "gm6s32.dll" (ByVal hgmnv As Integer, ByVal index As Integer) As GMWStr
+    Public Declare Function GMW_NV_GetValueFromIndex Lib "gm6s32.dll" (ByVal hgmnv As Integer, ByVal index As Integer) As GMWStr
+    Public Declare Function GMW_NV_GetMultiValueCount Lib "gm6s32.dll" (ByVal hgmnv As Integer, ByRef strName As String) As Integer
+    Public Declare Function GMW_NV_GetMultiValue Lib "gm6s32.dll" (ByVal hgmnv As Integer, ByRef strName As String, ByVal n As Integer, ByRef strDefaultValue As String) As GMWStr
+    Public Declare Function GMW_NV_GetMultiNvValue Lib "gm6s32.dll" (ByVal hgmnv As Integer, ByRef strName As String, ByVal n As Integer) As Integer
+    Public Declare Function GMW_NV_AppendValue Lib "gm6s32.dll" (ByVal hgmnv As Integer, ByRef strName As String, ByRef strValue As String) As Integer
+    Public Declare Function GMW_NV_AppendNvValue Lib "gm6s32.dll" (ByVal hgmnv As Integer, ByRef strName As String, ByVal hgmnvValue As Integer) As Integer
+    Public Declare Function GMW_NV_AppendEmptyNvValue Lib "gm6s32.dll" (ByVal hgmnv As Integer, ByRef strName As String) As Integer
+    Public Declare Function GMW_NV_GetRoot Lib "gm6s32.dll" (ByVal hgmnv As Integer) As Integer
+    Public Declare Function GMW_NV_GetParent Lib "gm6s32.dll" (ByVal hgmnv As Integer) As Integer
+    Public Declare Function GMW_NV_IsRoot Lib "gm6s32.dll" (ByVal hgmnv As Integer) As Integer
     '
     'These int and bool Set/Get/Multi functions suck in Basic. They exist here just
     'so that you can get the sense of how they should work in any other language.
     '
-    Public Declare Sub GMW_NV_SetInt Lib "gm6s32.dll" Alias "GMW_NV_SetIntValue" (ByVal hgmnv As Long, ByRef strName As String, ByVal Value As Long)
-    Public Declare Sub GMW_NV_AppendInt Lib "gm6s32.dll" Alias "GMW_NV_AppendIntValue" (ByVal hgmnv As Long, ByRef strName As String, ByVal Value As Long)
-    Public Declare Function GMW_NV_GetInt Lib "gm6s32.dll" Alias "GMW_NV_GetIntValue" (ByVal hgmnv As Long, ByRef strName As String, ByVal defValue As Long) As Integer
-    Public Declare Function GMW_NV_GetIntMulti Lib "gm6s32.dll" Alias "GMW_NV_GetIntMultiValue" (ByVal hgmnv As Long, ByRef strName As String, ByVal defValue As Long) As Integer
-    Public Declare Sub GMW_NV_SetBool Lib "gm6s32.dll" Alias "GMW_NV_SetBoolValue" (ByVal hgmnv As Long, ByRef strName As String, ByVal Value As Long)
-    Public Declare Sub GMW_NV_AppendBool Lib "gm6s32.dll" Alias "GMW_NV_AppendBoolValue" (ByVal hgmnv As Long, ByRef strName As String, ByVal Value As Long)
-    Public Declare Function GMW_NV_GetBool Lib "gm6s32.dll" Alias "GMW_NV_GetBoolValue" (ByVal hgmnv As Long, ByRef strName As String, ByVal defValue As Long) As Integer
-    Public Declare Function GMW_NV_GetBoolMulti Lib "gm6s32.dll" Alias "GMW_NV_GetBoolMultiValue" (ByVal hgmnv As Long, ByRef strName As String, ByVal defValue As Long) As Integer
+    Public Declare Sub GMW_NV_SetInt Lib "gm6s32.dll" Alias "GMW_NV_SetIntValue" (ByVal hgmnv As Integer, ByRef strName As String, ByVal Value As Integer)
+    Public Declare Sub GMW_NV_AppendInt Lib "gm6s32.dll" Alias "GMW_NV_AppendIntValue" (ByVal hgmnv As Integer, ByRef strName As String, ByVal Value As Integer)
+    Public Declare Function GMW_NV_GetInt Lib "gm6s32.dll" Alias "GMW_NV_GetIntValue" (ByVal hgmnv As Integer, ByRef strName As String, ByVal defValue As Integer) As Integer
+    Public Declare Function GMW_NV_GetIntMulti Lib "gm6s32.dll" Alias "GMW_NV_GetIntMultiValue" (ByVal hgmnv As Integer, ByRef strName As String, ByVal defValue As Integer) As Integer
+    Public Declare Sub GMW_NV_SetBool Lib "gm6s32.dll" Alias "GMW_NV_SetBoolValue" (ByVal hgmnv As Integer, ByRef strName As String, ByVal Value As Integer)
+    Public Declare Sub GMW_NV_AppendBool Lib "gm6s32.dll" Alias "GMW_NV_AppendBoolValue" (ByVal hgmnv As Integer, ByRef strName As String, ByVal Value As Integer)
+    Public Declare Function GMW_NV_GetBool Lib "gm6s32.dll" Alias "GMW_NV_GetBoolValue" (ByVal hgmnv As Integer, ByRef strName As String, ByVal defValue As Integer) As Integer
+    Public Declare Function GMW_NV_GetBoolMulti Lib "gm6s32.dll" Alias "GMW_NV_GetBoolMultiValue" (ByVal hgmnv As Integer, ByRef strName As String, ByVal defValue As Integer) As Integer
 
-    Public Declare Sub GMW_NV_UnObserve Lib "gm6s32.dll" (ByVal hgmnv As Long, ByVal lObserverKey As Long)
+    Public Declare Sub GMW_NV_UnObserve Lib "gm6s32.dll" (ByVal hgmnv As Integer, ByVal lObserverKey As Integer)
     '
     'End Of GoldMine EAI
     '
@@ -236,6 +236,7 @@ Module DNCMod
             Exit Function
         End If
         ReDim strTemp(0 To lLen - 1)
+        strTemp(0) = VB.Space(lLen)
         CopyMemory(strTemp(0), strPtr.Ptr, UBound(strTemp) + 1)
         GMString = StrConv(strTemp(0), VbStrConv.None)
     End Function
@@ -451,7 +452,8 @@ fphfErr:
         End If
         RetVal = GMW_LoadBDE(sSysDir, sGoldDir, sCommonDir, "ELVANO", "")
         If RetVal <> 1 Then
-            If RetVal = -4 Then  ' kept apart from errors other than the ELVANO user not existing.
+            ' -4 is kept apart from errors other than the ELVANO user not existing; for those the user is created only when asked to.
+            If RetVal = -4 OrElse MsgBox("Create the user 'ELVANO' in GoldMine now, with no password and all rights?", MsgBoxStyle.YesNo Or MsgBoxStyle.Question, "Cannot log into GoldMine") <> MsgBoxResult.Yes Then
                 MsgBox("Manually create a user in GoldMine called 'ELVANO' in GoldMine with no password.", MsgBoxStyle.Critical, "Cannot log into GoldMine")
                 Login = False
                 Exit Function
@@ -459,8 +461,8 @@ fphfErr:
             sTableName = "USERS"
             Dim lArea2 As Long
             lArea2 = GMW_DB_Open(sTableName)
-            sValue = GMW_DB_Append(lArea2, sReplyMsg)
-            RetVal = GMW_DB_Goto(lArea2, sValue)
+            RetVal = GMW_DB_Append(lArea2, sReplyMsg)
+            RetVal = GMW_DB_Goto(lArea2, sReplyMsg)
             Try
                 RetVal = GMW_DB_Replace(lArea2, "UserName", "ELVANO", Nothing)
             Catch

@@ -58,7 +58,7 @@ Public Class Form1
                 If dhFilExists(sTxtFile) Then
                     ' The file was just checked to exist, so OpenOrCreate opens it rather than
                     ' creating an empty one.
-                    cTxtStream = New System.IO.StreamReader(New System.IO.FileStream(sTxtFile, System.IO.FileMode.OpenOrCreate))
+                    cTxtStream = New System.IO.StreamReader(New System.IO.FileStream(sTxtFile, System.IO.FileMode.OpenOrCreate, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite))
 
                     Try
                         cnImportDB = New OleDb.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & sMDBFile & ";")
@@ -200,6 +200,7 @@ Public Class Form1
 
             MakeTable = False
         End Try
+        cnMakeTable.Close()
 
     End Function
 
@@ -294,7 +295,7 @@ Public Class Form1
                 sMDBFile = sPath & "\NoRecall.mdb"
 
                 If dhFilExists(sTxtFile) Then
-                    cTxtStream = New System.IO.StreamReader(New System.IO.FileStream(sTxtFile, System.IO.FileMode.OpenOrCreate))
+                    cTxtStream = New System.IO.StreamReader(New System.IO.FileStream(sTxtFile, System.IO.FileMode.OpenOrCreate, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite))
                     Try
                         cnImportDB = New OleDb.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & sMDBFile & ";")
                         cnImportDB.Open()

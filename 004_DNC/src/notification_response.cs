@@ -83,14 +83,11 @@ namespace DNC
 			}
 		}
 
-		/// <summary>
-		/// This parses the JSON as NotificationResponse, not as this class.
-		/// </summary>
-		public static NotificationResponse Deserialize(string content)
+		public static NotificationResponseError Deserialize(string content)
 		{
 			try
 			{
-				return JsonConvert.DeserializeObject<NotificationResponse>(content);
+				return JsonConvert.DeserializeObject<NotificationResponseError>(content);
 			}
 			catch
 			{

@@ -30,13 +30,13 @@ int32_t GMW_LoadBDE(const char *sysDir, const char *goldDir, const char *commonD
     return is_dir(sysDir) && is_dir(goldDir) && is_dir(commonDir) ? 1 : 0;
 }
 
-int64_t GMW_UnloadBDE(void) { return 1; }
+int32_t GMW_UnloadBDE(void) { return 1; }
 
 int32_t GMW_DB_Open(const char *table) { return 1; }
-int32_t GMW_DB_Append(int64_t area, const char *recId) { return 1; }
-int32_t GMW_DB_Goto(int64_t area, const char *recNo) { return 1; }
-int32_t GMW_DB_Replace(int64_t area, const char *field, const char *data, int64_t addTo) { return 1; }
-int32_t GMW_DB_Close(int64_t area) { return 1; }
+int32_t GMW_DB_Append(int32_t area, const char *recId) { return 1; }
+int32_t GMW_DB_Goto(int32_t area, const char *recNo) { return 1; }
+int32_t GMW_DB_Replace(int32_t area, const char *field, const char *data, int32_t addTo) { return 1; }
+int32_t GMW_DB_Close(int32_t area) { return 1; }
 
 /* One licensed user of a licensee named after this stand-in. */
 int32_t GMW_GetLicenseInfo(GMLicInfo *info)

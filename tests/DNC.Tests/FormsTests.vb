@@ -21,13 +21,14 @@ Public Class FormsTests
                    f.txtSQLPass.Text = "secret"
                    Ui.Click(f.btnTest)
                    Ui.Click(f.btnAccept)
-                   ' A CRM whose folders cannot be loaded: the login fails and the form stays open.
+                   ' A CRM whose folders cannot be loaded: the user is not created unasked, the login fails and the form stays open.
                    Crm("A1", "", "missing")
                    Ui.Click(f.btnTest)
                    Assert.True(f.Visible)
                    f.Close()
                End Sub)
         Assert.Equal({"Remember to 'Accept' changes: Login Succeeded!", "You can close the form now!: Saved successfully!",
+                      "Cannot log into GoldMine: Create the user 'ELVANO' in GoldMine now, with no password and all rights?",
                       "Cannot log into GoldMine: Manually create a user in GoldMine called 'ELVANO' in GoldMine with no password.",
                       "Check your GoldMine settings: Login failed!"}, Ui.Messages)
         Assert.Equal({"Registered User", "KEYC", "sa", "secret"}, IO.File.ReadAllLines(sLicense))

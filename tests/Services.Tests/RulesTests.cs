@@ -117,5 +117,12 @@ namespace Broker.Tests
             Assert.IsType<DNC.ClearDisplayCommand>(back[2]);
             Assert.ThrowsAny<Newtonsoft.Json.JsonException>(() => DNC.Notification.Deserialize("{"));
         }
+
+        [Fact]
+        public void ErrorReplyToANotificationReadsBackItsMessage()
+        {
+            var reply = new DNC.NotificationResponseError("Unreadable notification").Serialize();
+            Assert.Equal("Unreadable notification", DNC.NotificationResponseError.Deserialize(reply).Message);
+        }
     }
 }
