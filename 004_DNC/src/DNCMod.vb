@@ -416,7 +416,6 @@ fphfErr:
         Dim Retry As Integer
         Dim sReplyMsg As String = VB.Space(255)
         Dim sTableName As String
-        Dim sValue As String
         '
         'Get the location of GoldMine.exe.  Should be running so this should work.
         '
