@@ -3,6 +3,7 @@ using System.Collections.Concurrent;
 using System.Net.Sockets;
 using System.Text;
 using System.Threading;
+using System.Threading.Tasks;
 using log4net;
 using Microsoft.Azure.Devices.Client;
 using Microsoft.Azure.Devices.Client.Exceptions;
@@ -83,7 +84,7 @@ namespace IOTDevice
 
             // Subscribes to a process-wide event; every IOTClient instance adds another handler
             // that is never removed.
-            System.Threading.Tasks.TaskScheduler.UnobservedTaskException += (sender, ex) =>
+            TaskScheduler.UnobservedTaskException += (sender, ex) =>
             {
                 // Matches on message text only, so a changed exception message from the SDK or OS
                 // makes the exception unobserved again.
@@ -106,7 +107,7 @@ namespace IOTDevice
             };
         }
 
-        public async System.Threading.Tasks.Task<bool> Connect(string deviceId, string key)
+        public async Task<bool> Connect(string deviceId, string key)
         {
             try
             {
@@ -146,7 +147,7 @@ namespace IOTDevice
                 // Fire-and-forget; exceptions escaping the loop end up as unobserved task
                 // exceptions.
                 var token = cts.Token;
-                _ = System.Threading.Tasks.Task.Run(async () =>
+                _ = Task.Run(async () =>
                 {
                     await ReceiveMessages(token);
                 });
@@ -201,7 +202,7 @@ namespace IOTDevice
             });
         }
 
-        private async System.Threading.Tasks.Task OnDesiredPropertyChanged(TwinCollection desiredProperties, object userContext)
+        private async Task OnDesiredPropertyChanged(TwinCollection desiredProperties, object userContext)
         {
             try
             {
@@ -222,7 +223,7 @@ namespace IOTDevice
             catch { }
         }
 
-        public async System.Threading.Tasks.Task FetchProperties()
+        public async Task FetchProperties()
         {
             var currentTwinProperties = await deviceClient.GetTwinAsync();
 
@@ -231,18 +232,18 @@ namespace IOTDevice
 
         public bool IsConnected { get; private set; }
 
-        public async System.Threading.Tasks.Task StartHeatbeating()
+        public async Task StartHeatbeating()
         {
             heartbeatCts.Cancel();
             heartbeatCts = CancellationTokenSource.CreateLinkedTokenSource(cts.Token);
             var token = heartbeatCts.Token;
-            _ = System.Threading.Tasks.Task.Run(async () =>
+            _ = Task.Run(async () =>
             {
                 await SendHeartbeat(token);
             });
         }
 
-        public async System.Threading.Tasks.Task Disconnect()
+        public async Task Disconnect()
         {
             cts.Cancel();
             await deviceClient.CloseAsync();
@@ -254,7 +255,7 @@ namespace IOTDevice
         /// Method name on the hub is the short type name of T, so a callback is only reachable if
         /// the cloud calls exactly that name.
         /// </summary>
-        public async System.Threading.Tasks.Task<bool> AddInvokeCallback<T>(InvokeCallback<T> callback)
+        public async Task<bool> AddInvokeCallback<T>(InvokeCallback<T> callback)
         {
             var method = typeof(T).Name;
             await deviceClient.SetMethodHandlerAsync(method, ReceiveInvoke, null);
@@ -264,7 +265,7 @@ namespace IOTDevice
             return invokeCallbacks.TryAdd(method, callback);
         }
 
-        public async System.Threading.Tasks.Task<bool> AddMessageCallback<T>(MessageCallback<T> callback)
+        public async Task<bool> AddMessageCallback<T>(MessageCallback<T> callback)
         {
             var method = typeof(T).Name;
             return messageCallbacks.TryAdd(method, callback);
@@ -280,7 +281,7 @@ namespace IOTDevice
             return invokeCallbacks.TryRemove(method, out object _);
         }
 
-        public async System.Threading.Tasks.Task Close()
+        public async Task Close()
         {
             // Stops both loops before closing so they do not keep calling ReceiveAsync or Send on
             // a closed client.
@@ -294,7 +295,7 @@ namespace IOTDevice
             deviceClient?.Dispose();
         }
 
-        private System.Threading.Tasks.Task<MethodResponse> ReceiveInvoke(MethodRequest methodRequest, object userContext)
+        private Task<MethodResponse> ReceiveInvoke(MethodRequest methodRequest, object userContext)
         {
             MethodResponse result;
             try
@@ -334,10 +335,10 @@ namespace IOTDevice
                 result = new MethodResponse(Encoding.UTF8.GetBytes(res), 503);
             }
 
-            return System.Threading.Tasks.Task.FromResult(result);
+            return Task.FromResult(result);
         }
 
-        private async System.Threading.Tasks.Task ReceiveMessages(CancellationToken ct)
+        private async Task ReceiveMessages(CancellationToken ct)
         {
             while (!ct.IsCancellationRequested)
             {
@@ -411,7 +412,7 @@ namespace IOTDevice
             return false;
         }
 
-        public async System.Threading.Tasks.Task Send(IOTModels.Message.IOTMessage msg)
+        public async Task Send(IOTModels.Message.IOTMessage msg)
         {
             try
             {
@@ -440,7 +441,7 @@ namespace IOTDevice
         /// </summary>
         ulong sequenceNumber;
 
-        private async System.Threading.Tasks.Task SendHeartbeat(CancellationToken ct)
+        private async Task SendHeartbeat(CancellationToken ct)
         {
             while (!ct.IsCancellationRequested)
             {
@@ -455,7 +456,7 @@ namespace IOTDevice
                     {
                         // Interval is read each cycle, so a twin update takes effect on the next
                         // delay.
-                        await System.Threading.Tasks.Task.Delay(HeartbeatInterval, ct);
+                        await Task.Delay(HeartbeatInterval, ct);
 
                         // Interval 0 sends one more heartbeat without delay, then stops the loop.
                         if (HeartbeatInterval == 0)
@@ -463,7 +464,7 @@ namespace IOTDevice
                             break;
                         }
                     }
-                    catch (System.Threading.Tasks.TaskCanceledException)
+                    catch (TaskCanceledException)
                     {
                         break;
                     }
