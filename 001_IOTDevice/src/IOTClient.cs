@@ -322,17 +322,15 @@ namespace IOTDevice
                 }
                 else
                 {
-                    var res = "Method not found";
-                    result = new MethodResponse(Encoding.UTF8.GetBytes(res), 404);
+                    result = new MethodResponse(Encoding.UTF8.GetBytes("Method not found"), 404);
                 }
             }
             catch (Exception ex)
             {
                 Log.Error("ReceiveInvoke Error", ex);
-                var res = "Error";
                 // Any exception, including JSON parse or callback failure, is reported to the
                 // caller as 503 rather than propagated.
-                result = new MethodResponse(Encoding.UTF8.GetBytes(res), 503);
+                result = new MethodResponse(Encoding.UTF8.GetBytes("Error"), 503);
             }
 
             return Task.FromResult(result);
