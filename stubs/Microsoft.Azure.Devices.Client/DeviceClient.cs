@@ -111,7 +111,7 @@ namespace Microsoft.Azure.Devices.Client
             }
             catch (HttpRequestException ex)
             {
-                throw new IotHubCommunicationException("Hub unreachable", (Exception)ex.InnerException ?? ex);
+                throw new IotHubCommunicationException("Hub unreachable", ex.InnerException ?? ex);
             }
             if (response.StatusCode == HttpStatusCode.Unauthorized)
             {
@@ -219,8 +219,7 @@ namespace Microsoft.Azure.Devices.Client
             }
             if (response.StatusCode == HttpStatusCode.NoContent) return null;
             var json = JObject.Parse(await response.Content.ReadAsStringAsync(cancellationToken));
-            var message = new Message(Encoding.UTF8.GetBytes((string)json["Body"])) { LockToken = (string)json["LockToken"] };
-            return message;
+            return new Message(Encoding.UTF8.GetBytes((string)json["Body"])) { LockToken = (string)json["LockToken"] };
         }
 
         public async Task CompleteAsync(Message message, CancellationToken cancellationToken)
