@@ -45,10 +45,8 @@ namespace Broker
                     var clientThumb = Cert.GetCertHashString();
                     bool valid = clientThumb.Equals(cert2.GetCertHashString());
                     // allow as long as a thumbprint in the chain matches the cert
-                    var enumerator = chain.ChainElements.GetEnumerator();
-                    while (enumerator.MoveNext())
+                    foreach (var element in chain.ChainElements)
                     {
-                        var element = enumerator.Current;
                         if (clientThumb.Equals(element.Certificate.GetCertHashString())) { valid = true; }
                     }
                     return valid;
