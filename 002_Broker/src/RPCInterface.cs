@@ -116,7 +116,6 @@ namespace Broker
             // A stream that the user's reconnect replaced leaves the newer one's queue alone.
             if (!NotificationStreams.TryRemove(new KeyValuePair<string, Grpc.Core.ServerCallContext>(user, context))) return;
             Program.OnClientDisconnected(user);
-            global::System.Collections.Concurrent.BlockingCollection<Notification> _;
             if (NotificationQueues.TryRemove(user, out _)) { Logger.Log.Debug($"Removed notification queue for {user}"); }
         }
 
@@ -193,7 +192,6 @@ namespace Broker
             catch {}
             if (!SettingsStreams.TryRemove(new KeyValuePair<string, Grpc.Core.ServerCallContext>(user, context))) return;
             Program.OnClientDisconnected(user);
-            global::System.Collections.Concurrent.BlockingCollection<Settings> _;
             if (SettingsQueues.TryRemove(user, out _)) { Logger.Log.Debug($"Removed settings queue for {user}"); }
         }
 
