@@ -82,54 +82,54 @@ namespace Broker
                 CommandType = dncCommand.CommandType,
             };
 
-            if (dncCommand is DNC.TextCommand cmd)
+            if (dncCommand is DNC.TextCommand text)
             {
                 command.TextCommand = new TextCommand()
                 {
-                    CommandType = cmd.CommandType,
-                    Body = cmd.Body,
-                    Title = cmd.Title,
-                    Color = cmd.Color,
-                    Prompt = cmd.Prompt
+                    CommandType = text.CommandType,
+                    Body = text.Body,
+                    Title = text.Title,
+                    Color = text.Color,
+                    Prompt = text.Prompt
                 };
             }
-            else if (dncCommand is DNC.ImageCommand cmd2)
+            else if (dncCommand is DNC.ImageCommand image)
             {
                 command.ImageCommand = new ImageCommand()
                 {
-                    CommandType = cmd2.CommandType,
-                    Uri = cmd2.ImageUri,
-                    MimeType = cmd2.MimeType ?? "",
-                    Index = cmd2.Index
+                    CommandType = image.CommandType,
+                    Uri = image.ImageUri,
+                    MimeType = image.MimeType ?? "",
+                    Index = image.Index
                 };
             }
-            else if (dncCommand is DNC.DoneCommand cmd3)
+            else if (dncCommand is DNC.DoneCommand done)
             {
                 command.DoneCommand = new DoneCommand()
                 {
-                    CommandType = cmd3.CommandType,
-                    Notification = cmd3.Notification
+                    CommandType = done.CommandType,
+                    Notification = done.Notification
                 };
             }
-            else if (dncCommand is DNC.StoredAudioCommand cmd4)
+            else if (dncCommand is DNC.StoredAudioCommand storedAudio)
             {
                 command.StoredAudioCommand = new StoredAudioCommand()
                 {
-                    CommandType = cmd4.CommandType,
-                    Uri = cmd4.Uri,
-                    MimeType = cmd4.MimeType,
-                    Index = cmd4.Index
+                    CommandType = storedAudio.CommandType,
+                    Uri = storedAudio.Uri,
+                    MimeType = storedAudio.MimeType,
+                    Index = storedAudio.Index
                 };
             }
-            else if (dncCommand is DNC.StartAudioCommand cmd5)
+            else if (dncCommand is DNC.StartAudioCommand startAudio)
             {
                 command.StartAudioCommand = new StartAudioCommand()
                 {
-                    CommandType = cmd5.CommandType,
-                    Address = cmd5.Address,
-                    Port = cmd5.Port,
-                    IsMulticast = cmd5.IsMulticast,
-                    ClientPort = cmd5.ClientPort
+                    CommandType = startAudio.CommandType,
+                    Address = startAudio.Address,
+                    Port = startAudio.Port,
+                    IsMulticast = startAudio.IsMulticast,
+                    ClientPort = startAudio.ClientPort
                 };
             }
             else if (dncCommand is DNC.StopAudioCommand)
