@@ -49,8 +49,7 @@ namespace Broker
                 {
                     using (BinaryReader reader = new BinaryReader(ms))
                     {
-                        bool break_ = false;
-                        while (!break_ && DHCPConstants.BytesRemaining(reader) > 0)
+                        while (DHCPConstants.BytesRemaining(reader) > 0)
                         {
                             var code = reader.ReadByte();
                             if (code == DHCPConstants.PAD)
@@ -59,7 +58,6 @@ namespace Broker
                             }
                             if (code == DHCPConstants.END)
                             {
-                                break_ = true;
                                 break;
                             }
                             var length = (int)reader.ReadByte();
