@@ -26,7 +26,7 @@ namespace Broker
         public byte[] chaddr = new byte[16];
         public byte[] sname = new byte[64];
         public byte[] file = new byte[128];
-        public byte[] isDHCP = DHCPConstants.MAGIC_COOKIE;
+        public byte[] magicCookie = DHCPConstants.MAGIC_COOKIE;
         public byte[] optionsBytes = new byte[0];
         public List<DHCPOption> options = new List<DHCPOption>();
 
@@ -68,7 +68,7 @@ namespace Broker
                         writer.Write(chaddr);
                         writer.Write(sname);
                         writer.Write(file);
-                        writer.Write(isDHCP);
+                        writer.Write(magicCookie);
                         // Each option adds its code, length and value bytes; this block is written
                         // right after the cookie and before END.
                         IEnumerable<byte> optionsStream = new byte[0];
@@ -126,14 +126,14 @@ namespace Broker
                         packet.sname = reader.ReadBytes(64);
                         packet.file = reader.ReadBytes(128);
 
-                        packet.isDHCP = reader.ReadBytes(4);
+                        packet.magicCookie = reader.ReadBytes(4);
                         // Whatever follows the 240 byte header is taken as options, including any
                         // trailing zero bytes in the receive buffer.
                         packet.optionsBytes = reader.ReadBytes(DHCPConstants.BytesRemaining(reader));
                     }
                 }
                 // Options are parsed only when the cookie matches; otherwise options stays empty.
-                if (packet.isDHCP.SequenceEqual(DHCPConstants.MAGIC_COOKIE))
+                if (packet.magicCookie.SequenceEqual(DHCPConstants.MAGIC_COOKIE))
                 {
                     packet.options = DHCPOption.Parse(packet.optionsBytes);
                 }
