@@ -50,20 +50,17 @@ namespace IOTDevice
 
         public async Task<DNCActivateReply> Activate(DNCActivateMessage request)
         {
-            var reply = await Send<DNCActivateMessage, DNCActivateReply>(request, activateUrl, true);
-            return reply;
+            return await Send<DNCActivateMessage, DNCActivateReply>(request, activateUrl, true);
         }
 
         public async Task<DNCResponseReply> Respond(DNCResponseMessage request)
         {
-            var reply = await Send<DNCResponseMessage, DNCResponseReply>(request, respondUrl);
-            return reply;
+            return await Send<DNCResponseMessage, DNCResponseReply>(request, respondUrl);
         }
 
         public async Task<DNCUpdateReply> UpdateRegistration(DNCUpdateMessage request)
         {
-            var reply = await Send<DNCUpdateMessage, DNCUpdateReply>(request, updateUrl);
-            return reply;
+            return await Send<DNCUpdateMessage, DNCUpdateReply>(request, updateUrl);
         }
 
         private async Task<R> Send<M, R>(M request, string url, bool hideContent = false)
@@ -81,8 +78,7 @@ namespace IOTDevice
                 if (response.IsSuccessStatusCode)
                 {
                     string responseBody = await response.Content.ReadAsStringAsync();
-                    var reply = JsonConvert.DeserializeObject<R>(responseBody);
-                    return reply;
+                    return JsonConvert.DeserializeObject<R>(responseBody);
                 } 
                 else
                 {
