@@ -37,7 +37,7 @@ namespace DNC
 			Port = other.Port;
 			URN = other.URN;
 			Hostname = other.Hostname;
-			Users = (other.Users ?? new List<string>()).Select(u => u).ToList();
+			Users = (other.Users ?? new List<string>()).ToList();
 			MachineId = other.MachineId;
 			Platform = other.Platform;
 			Version = other.Version ?? UnknownVersion;
