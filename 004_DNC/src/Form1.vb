@@ -64,9 +64,7 @@ Public Class Form1
                         cnImportDB = New OleDb.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & sMDBFile & ";")
                         cnImportDB.Open()
                     Catch ex As Exception
-                        Dim sError As String
-                        sError = ex.ToString
-                        MsgBox(sError)
+                        MsgBox(ex.ToString)
                         cTxtStream.Close()
                         Exit Sub
                     End Try
@@ -106,8 +104,6 @@ Public Class Form1
                             ' That is why the connection is reopened after every oRs.Close.
                             oRs = oCommand.ExecuteReader(CommandBehavior.CloseConnection)
                         Catch oError As Exception
-                            Dim sError As String
-                            sError = oError.GetBaseException.ToString()
                             oCommand.Dispose()
                             cnImportDB.Close()
                             'create the table
@@ -144,9 +140,7 @@ Public Class Form1
                                 lblAnnounce.Refresh()
                                 Label1.Refresh()
                             Catch oError As Exception
-                                Dim sError As String
-                                sError = oError.ToString
-                                MsgBox(sError)
+                                MsgBox(oError.ToString)
                             End Try
                         Else
                             iCount = iCount + 1
@@ -195,9 +189,6 @@ Public Class Form1
             cmCreate.ExecuteNonQuery()
             MakeTable = True
         Catch oError As Exception
-            Dim sError As String
-            sError = oError.ToString
-
             MakeTable = False
         End Try
         cnMakeTable.Close()
@@ -300,8 +291,6 @@ Public Class Form1
                         cnImportDB = New OleDb.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & sMDBFile & ";")
                         cnImportDB.Open()
                     Catch ex As Exception
-                        Dim sError As String
-                        sError = ex.ToString
                         If Not oCommand Is Nothing Then oCommand.Dispose()
                         cTxtStream.Close()
                         MsgBox("Database Access Error", MsgBoxStyle.Critical, "Check your settings")
@@ -338,8 +327,6 @@ Public Class Form1
                             Label1.Refresh()
 
                         Catch oError As Exception
-                            Dim sError As String
-                            sError = oError.ToString
                             cnImportDB.Close()
 
                             If MakeTable(CleanName(Mid$(sNum, 2, 3)), sMDBFile) Then
