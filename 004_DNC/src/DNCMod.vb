@@ -242,7 +242,7 @@ Module DNCMod
     End Function
     '
     Public Function OpenURL(ByVal URL As String) As Long
-        Dim HTMLcnt As System.Diagnostics.Process = System.Diagnostics.Process.Start("IExplore", URL)
+        System.Diagnostics.Process.Start("IExplore", URL)
     End Function
 
     Public Function OpenAURL(ByVal URL As String) As Long
